@@ -1,0 +1,24 @@
+Partial Class TalteLor
+    Inherits System.Windows.Forms.Form
+
+    ' Crea il design dinamico
+    Private Sub InitializeComponent()
+        Try
+
+            Me.SuspendLayout()
+            ' 
+            ' TalteLor
+            ' 
+            Me.ClientSize = New System.Drawing.Size(282, 253)
+            Me.Name = "TalteLor"
+            Me.ResumeLayout(False)
+
+        Catch ex As Exception
+            WriteLog.ScriviLog(ex.Message & ex.StackTrace)
+            Application.DoEvents()
+            Application.Exit()
+        End Try
+
+    End Sub
+
+End Class

@@ -1,0 +1,49 @@
+Option Strict Off
+Option Explicit On
+
+Imports Microsoft.VisualBasic
+''' <summary>
+''' Single shared instance holding application-wide state. Obtain it only through GetInstance, since
+''' the constructor is private.
+''' </summary>
+Friend Class WGFormUtils
+    Private Shared instance As WGFormUtils
+    Public istanzaform As WGMenu
+    Public escpremutoaltrocontrollo As Boolean
+    Public enterpremutoaltrocontrollo As Boolean
+    Public applicazionegiàavviata As Boolean
+
+    Private Shared WriteLog As New Logger()
+
+
+    Private Sub New()
+        'This class can not be instanced with the new operator
+        escpremutoaltrocontrollo = False
+    End Sub
+
+    Public Shared Function GetInstance() As WGFormUtils
+
+        Try
+            If instance Is Nothing Then
+                instance = New WGFormUtils()
+            End If
+
+            Return instance
+        Catch ex As Exception
+            If Diagnostics.Debugger.IsAttached Then
+                Throw
+            Else
+                WriteLog.ScriviLog(ex.Message & ex.StackTrace)
+                Dim messaggi As New TalteLor(False)
+                messaggi.Messaggio("Si è verificato un'errore: " & ex.Message)
+                messaggi.Show()
+                Application.DoEvents()
+                Application.Exit()
+            End If
+        End Try
+
+        ' Reached only when no debugger is attached and the exception was logged and shown.
+        ' Callers then receive Nothing.
+        Return Nothing
+    End Function
+End Class

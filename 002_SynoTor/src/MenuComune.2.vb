@@ -1,0 +1,106 @@
+Imports System.Net
+
+''' <summary>
+''' Looks up municipalities. Creating the object starts the flow at once.
+''' </summary>
+Public Class MenuComune
+    Private databasecom As CLSComuni
+    Private menulista As GarvaTo.WGMenuLista
+    Private campi As GarvaTo.Campi
+    Private elencocomuni As GarvaTo.WGMenuLista
+    Sub New()
+        ' The Task from avvia is not awaited. New returns when avvia reaches its first Await,
+        ' before the download has finished.
+        avvia()
+    End Sub
+    ''' <summary>
+    ''' The code received is passed to VisualizzaDettaglio. When no municipality is found, the
+    ''' message is shown and then the list opens with no rows.
+    ''' </summary>
+    Private Sub visualizza(ByVal codice As String)
+        Dim com As Comune = databasecom.VisualizzaDettaglio(codice)
+        menulista = New GarvaTo.WGMenuLista()
+        menulista.ImpostaTitolo("Dettagli Comune")
+        menulista.multiselezioneconsentita = False
+        menulista.inviononconsentito = True
+        If com IsNot Nothing Then
+            menulista.AggiungiElemento("Nome: " & com.DenominazioneIta, "")
+            menulista.AggiungiElemento("Codice fiscale: " & com.CodiceIstat, "")
+            menulista.AggiungiElemento("CAP: " & com.Cap, "")
+            menulista.AggiungiElemento("Provincia: " & com.SiglaProvincia, "")
+            menulista.AggiungiElemento("Regione: " & com.DenominazioneRegione, "")
+            menulista.AggiungiElemento("Capoluogo" & com.FlagCapoluogo, "")
+            menulista.AggiungiElemento("Superficie: " & com.SuperficieKmq & " km²", "")
+        Else
+            Dim mess As New GarvaTo.TalteLor(False)
+            mess.Messaggio("Comune non trovato")
+            mess.ShowDialog()
+        End If
+        AddHandler menulista.escpremuto, AddressOf chiudilista
+        menulista.avvia(False)
+    End Sub
+    Private Sub chiudilista()
+        menulista.abbandona()
+    End Sub
+    Private Sub chiudilistacomuni()
+        elencocomuni.abbandona()
+    End Sub
+    Private Async Function avvia() As Task
+        ' The folder next to the executable is created first, because downloading a file fails
+        ' when its target directory does not exist.
+        Dim data As String = IO.Path.Combine(Application.StartupPath, "data")
+        If Not IO.Directory.Exists(data) Then
+            IO.Directory.CreateDirectory(data)
+        End If
+        Dim file As String = IO.Path.Combine(data, "comuni.xml")
+        databasecom = New CLSComuni(file)
+        ' The file is downloaded only when missing. An existing copy is used as it is.
+        If Not IO.File.Exists(file) Then
+            Using web As New WebClient()
+                Await web.DownloadFileTaskAsync(New Uri("https://downloads.example/data/comuni.xml"), file)
+            End Using
+        End If
+        ' The search form opens only after any download has completed.
+        campi = New GarvaTo.Campi()
+        campi.Aggiungi("Inserisci nome del comune", "c.comune", True, False, "")
+        AddHandler campi.Fine, AddressOf ricercacomune
+        campi.avvia()
+    End Function
+    ''' <summary>
+    ''' The typed name is read before Dispose. Each result row shows Nome and carries Cap, which is
+    ''' later passed to visualizza.
+    ''' </summary>
+    Private Async Sub ricercacomune()
+        Try
+            Dim nome As String = campi.RecuperaValore("c.comune")
+            campi.Dispose()
+            Dim elenco As List(Of ComuneElenco) = databasecom.CercaPerNome(nome)
+            If elenco IsNot Nothing Then
+                If elenco.Count > 0 Then
+                    elencocomuni = New GarvaTo.WGMenuLista
+                    elencocomuni.ImpostaTitolo("Elenco Comuni")
+                    elencocomuni.multiselezioneconsentita = False
+                    For Each elemento In elenco
+                        elencocomuni.AggiungiElemento(elemento.Nome, elemento.Cap)
+                    Next
+                    AddHandler elencocomuni.escpremuto, AddressOf chiudilistacomuni
+                    AddHandler elencocomuni.ElementoSelezionato, AddressOf visualizzaDettaglio
+                    elencocomuni.avvia(False)
+                Else
+                    Dim cap As String = elenco.Item(0).Cap
+                    visualizza(cap)
+                End If
+            Else
+                Dim mess As New GarvaTo.TalteLor(False)
+                mess.Messaggio("Nessun comune trovato")
+                mess.ShowDialog()
+            End If
+        Catch ex As Exception
+            Throw ex
+        End Try
+    End Sub
+    Private Async Sub visualizzaDettaglio()
+        Dim cap As String = elencocomuni.OttieniElemento()
+        visualizza(cap)
+    End Sub
+End Class
