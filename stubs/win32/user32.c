@@ -1,0 +1,159 @@
+/* Stand-in for user32.dll on Linux (libuser32.so), not the Windows library: only the functions the
+ * program calls. Window long values are kept per window; the low-level keyboard hook
+ * (WH_KEYBOARD_LL) is fed by a thread that reads XInput2 raw key events from $DISPLAY and calls
+ * the newest installed hook with Windows virtual-key codes and WM_KEYDOWN / WM_KEYUP. */
+#include <pthread.h>
+#include <stdint.h>
+#include <stdlib.h>
+#include <X11/Xlib.h>
+#include <X11/XKBlib.h>
+#include <X11/keysym.h>
+#include <X11/extensions/XInput2.h>
+
+typedef intptr_t (*HOOKPROC)(int nCode, intptr_t wParam, void *lParam);
+typedef struct { uint32_t vkCode, scanCode, flags, time; uintptr_t dwExtraInfo; } KBDLLHOOKSTRUCT;
+typedef struct hook { HOOKPROC proc; struct hook *prev; } hook;
+
+static pthread_mutex_t lock = PTHREAD_MUTEX_INITIALIZER;
+static hook *newest;
+static int reader_started;
+
+#define MAXWIN 256
+static intptr_t win[MAXWIN];
+static int32_t winval[MAXWIN][2];
+
+static int32_t *slot(intptr_t hwnd, int index)
+{
+    int col = index == -16 ? 0 : 1, i, free_i = -1;
+    for (i = 0; i < MAXWIN; i++) {
+        if (win[i] == hwnd) return &winval[i][col];
+        if (!win[i] && free_i < 0) free_i = i;
+    }
+    if (free_i < 0) free_i = (int)(hwnd % MAXWIN);
+    win[free_i] = hwnd;
+    winval[free_i][0] = 0x16CF0000; /* WS_OVERLAPPEDWINDOW | WS_VISIBLE | WS_CLIPCHILDREN */
+    winval[free_i][1] = 0;
+    return &winval[free_i][col];
+}
+
+int32_t GetWindowLong(intptr_t hwnd, int index)
+{
+    pthread_mutex_lock(&lock);
+    int32_t v = *slot(hwnd, index);
+    pthread_mutex_unlock(&lock);
+    return v;
+}
+
+int32_t SetWindowLong(intptr_t hwnd, int index, int32_t value)
+{
+    pthread_mutex_lock(&lock);
+    int32_t *p = slot(hwnd, index), old = *p;
+    *p = value;
+    pthread_mutex_unlock(&lock);
+    return old;
+}
+
+int ShowWindow(intptr_t hwnd, int cmd) { (void)hwnd; (void)cmd; return 1; }
+
+static uint32_t virtual_key(KeySym s)
+{
+    if (s >= XK_a && s <= XK_z) return (uint32_t)('A' + (s - XK_a));
+    if (s >= XK_A && s <= XK_Z) return (uint32_t)s;
+    if (s >= XK_0 && s <= XK_9) return (uint32_t)s;
+    if (s >= XK_F1 && s <= XK_F12) return 0x70 + (uint32_t)(s - XK_F1);
+    switch (s) {
+    case XK_Alt_L: return 0xA4;
+    case XK_Alt_R: case XK_ISO_Level3_Shift: return 0xA5;
+    case XK_Shift_L: return 0xA0;
+    case XK_Shift_R: return 0xA1;
+    case XK_Control_L: return 0xA2;
+    case XK_Control_R: return 0xA3;
+    case XK_Tab: case XK_ISO_Left_Tab: return 0x09;
+    case XK_Return: case XK_KP_Enter: return 0x0D;
+    case XK_Escape: return 0x1B;
+    case XK_BackSpace: return 0x08;
+    case XK_space: return 0x20;
+    case XK_Left: return 0x25;
+    case XK_Up: return 0x26;
+    case XK_Right: return 0x27;
+    case XK_Down: return 0x28;
+    case XK_Prior: return 0x21;
+    case XK_Next: return 0x22;
+    case XK_End: return 0x23;
+    case XK_Home: return 0x24;
+    case XK_Insert: return 0x2D;
+    case XK_Delete: return 0x2E;
+    }
+    return 0;
+}
+
+static void *reader(void *arg)
+{
+    (void)arg;
+    Display *dpy = XOpenDisplay(NULL);
+    int opcode, ev, err, major = 2, minor = 0;
+    if (!dpy || !XQueryExtension(dpy, "XInputExtension", &opcode, &ev, &err) ||
+        XIQueryVersion(dpy, &major, &minor) != Success)
+        return NULL;
+    unsigned char bits[XIMaskLen(XI_LASTEVENT)] = {0};
+    XIEventMask mask = { XIAllMasterDevices, sizeof bits, bits };
+    XISetMask(bits, XI_RawKeyPress);
+    XISetMask(bits, XI_RawKeyRelease);
+    XISelectEvents(dpy, DefaultRootWindow(dpy), &mask, 1);
+    XFlush(dpy);
+    for (;;) {
+        XEvent e;
+        XNextEvent(dpy, &e);
+        if (e.xcookie.type != GenericEvent || e.xcookie.extension != opcode || !XGetEventData(dpy, &e.xcookie))
+            continue;
+        XIRawEvent *raw = e.xcookie.data;
+        KeySym sym = XkbKeycodeToKeysym(dpy, (KeyCode)raw->detail, 0, 0);
+        KBDLLHOOKSTRUCT k = { virtual_key(sym), (uint32_t)raw->detail, 0, (uint32_t)raw->time, 0 };
+        intptr_t msg = raw->evtype == XI_RawKeyPress ? 0x100 : 0x101;
+        XFreeEventData(dpy, &e.xcookie);
+        pthread_mutex_lock(&lock);
+        HOOKPROC proc = newest ? newest->proc : NULL;
+        pthread_mutex_unlock(&lock);
+        if (proc && k.vkCode) proc(0, msg, &k);
+    }
+    return NULL;
+}
+
+void *SetWindowsHookEx(int idHook, HOOKPROC proc, void *hMod, uint32_t threadId)
+{
+    (void)hMod; (void)threadId;
+    if (idHook != 13 || !proc) return NULL; /* WH_KEYBOARD_LL only */
+    hook *h = malloc(sizeof *h);
+    pthread_mutex_lock(&lock);
+    h->proc = proc;
+    h->prev = newest;
+    newest = h;
+    if (!reader_started) {
+        pthread_t t;
+        reader_started = pthread_create(&t, NULL, reader, NULL) == 0;
+        if (reader_started) pthread_detach(t);
+    }
+    pthread_mutex_unlock(&lock);
+    return h;
+}
+
+int UnhookWindowsHookEx(void *hhk)
+{
+    int found = 0;
+    pthread_mutex_lock(&lock);
+    for (hook **p = &newest; *p; p = &(*p)->prev)
+        if (*p == hhk) { *p = ((hook *)hhk)->prev; found = 1; break; }
+    pthread_mutex_unlock(&lock);
+    /* The hook is not freed: a reader that took its procedure just before may still hold it. */
+    return found;
+}
+
+intptr_t CallNextHookEx(void *hhk, int nCode, intptr_t wParam, void *lParam)
+{
+    HOOKPROC next = NULL;
+    pthread_mutex_lock(&lock);
+    for (hook *h = newest; h; h = h->prev)
+        if (h == hhk) { next = h->prev ? h->prev->proc : NULL; break; }
+    pthread_mutex_unlock(&lock);
+    return next ? next(nCode, wParam, lParam) : 0;
+}
