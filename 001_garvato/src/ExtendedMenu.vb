@@ -153,8 +153,8 @@ Friend Class MenuObject
                 End If
 
             End If
-            If Char.IsLetter(ChrW(e.KeyValue)) Then
-                SelezionaVoceConLettera(ChrW(e.KeyValue))
+            If Char.IsLetter(ChrW(e.KeyCode)) Then
+                SelezionaVoceConLettera(ChrW(e.KeyCode))
             End If
         Catch ex As Exception
             If Debugger.IsAttached Then

@@ -227,8 +227,8 @@ Class WGLista
 				End If
 
 			End If
-			If Char.IsLetter(ChrW(e.KeyValue)) Then
-				SelezionaVoceConLettera(ChrW(e.KeyValue))
+			If Char.IsLetter(ChrW(e.KeyCode)) Then
+				SelezionaVoceConLettera(ChrW(e.KeyCode))
 			End If
 		Catch ex As Exception
 			WriteLog.ScriviLog(ex.Message & ex.StackTrace)

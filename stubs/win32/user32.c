@@ -1,10 +1,14 @@
 /* Stand-in for user32.dll on Linux (libuser32.so), not the Windows library: only the functions the
- * program calls. Window long values are kept per window; the low-level keyboard hook
- * (WH_KEYBOARD_LL) is fed by a thread that reads XInput2 raw key events from $DISPLAY and calls
- * the newest installed hook with Windows virtual-key codes and WM_KEYDOWN / WM_KEYUP. */
+ * program calls. Window long values are kept per window. The low-level keyboard hook
+ * (WH_KEYBOARD_LL) is fed by a thread that reads XInput2 raw key events from $DISPLAY; as on
+ * Windows, the newest hook is called, with Windows virtual-key codes and WM_KEYDOWN / WM_KEYUP, on
+ * the thread that installed it: the key is handed over with Control.BeginInvoke on a control made
+ * on that thread, through Mono's embedding API. */
+#include <dlfcn.h>
 #include <pthread.h>
 #include <stdint.h>
 #include <stdlib.h>
+#include <string.h>
 #include <X11/Xlib.h>
 #include <X11/XKBlib.h>
 #include <X11/keysym.h>
@@ -12,11 +16,75 @@
 
 typedef intptr_t (*HOOKPROC)(int nCode, intptr_t wParam, void *lParam);
 typedef struct { uint32_t vkCode, scanCode, flags, time; uintptr_t dwExtraInfo; } KBDLLHOOKSTRUCT;
-typedef struct hook { HOOKPROC proc; struct hook *prev; } hook;
+typedef struct hook { HOOKPROC proc; struct hook *prev; uint32_t control; } hook;
 
 static pthread_mutex_t lock = PTHREAD_MUTEX_INITIALIZER;
 static hook *newest;
 static int reader_started;
+
+/* Keys waiting for the hook's thread. */
+#define MAXKEYS 64
+static struct { intptr_t msg; KBDLLHOOKSTRUCT k; } pending[MAXKEYS];
+static int npending;
+
+/* Mono's embedding API, from the running mono process. */
+static void *(*m_root_domain)(void), *(*m_thread_attach)(void *), *(*m_image_loaded)(const char *);
+static void *(*m_class)(void *, const char *, const char *), *(*m_method)(void *, const char *, int);
+static void *(*m_invoke)(void *, void *, void **, void **), *(*m_object_new)(void *, void *);
+static void (*m_object_init)(void *);
+static void *(*m_class_type)(void *), *(*m_type_object)(void *, void *), *(*m_corlib)(void);
+static uint32_t (*m_handle_new)(void *, int);
+static void *(*m_handle_target)(uint32_t);
+static void *control_class, *begin_invoke;
+static uint32_t dispatcher;
+
+#define MONO(f, name) (*(void **)&f = dlsym(RTLD_DEFAULT, name))
+
+/* Runs on the hook's thread: each waiting key goes to the newest hook. */
+static void dispatch(void)
+{
+    for (;;) {
+        pthread_mutex_lock(&lock);
+        HOOKPROC proc = newest ? newest->proc : NULL;
+        if (!npending) { pthread_mutex_unlock(&lock); return; }
+        intptr_t msg = pending[0].msg;
+        KBDLLHOOKSTRUCT k = pending[0].k;
+        memmove(pending, pending + 1, (size_t)--npending * sizeof pending[0]);
+        pthread_mutex_unlock(&lock);
+        if (proc) proc(0, msg, &k);
+    }
+}
+
+/* Called on the installing thread: finds the API, makes a control there and the delegate. */
+static uint32_t make_control(void)
+{
+    void *exc = NULL;
+    if (!control_class) {
+        if (!MONO(m_root_domain, "mono_get_root_domain") || !MONO(m_thread_attach, "mono_thread_attach") ||
+            !MONO(m_image_loaded, "mono_image_loaded") || !MONO(m_class, "mono_class_from_name") ||
+            !MONO(m_method, "mono_class_get_method_from_name") || !MONO(m_invoke, "mono_runtime_invoke") ||
+            !MONO(m_object_new, "mono_object_new") || !MONO(m_object_init, "mono_runtime_object_init") ||
+            !MONO(m_class_type, "mono_class_get_type") || !MONO(m_type_object, "mono_type_get_object") ||
+            !MONO(m_corlib, "mono_get_corlib") || !MONO(m_handle_new, "mono_gchandle_new") ||
+            !MONO(m_handle_target, "mono_gchandle_get_target"))
+            return 0;
+        void *forms = m_image_loaded("System.Windows.Forms");
+        if (!forms) return 0;
+        void *marshal = m_class(m_corlib(), "System.Runtime.InteropServices", "Marshal");
+        void *invoker = m_class(forms, "System.Windows.Forms", "MethodInvoker");
+        void (*fp)(void) = dispatch;
+        void *args[2] = { &fp, m_type_object(m_root_domain(), m_class_type(invoker)) };
+        void *delegate = m_invoke(m_method(marshal, "GetDelegateForFunctionPointer", 2), NULL, args, &exc);
+        if (exc || !delegate) return 0;
+        dispatcher = m_handle_new(delegate, 0);
+        begin_invoke = m_method(m_class(forms, "System.Windows.Forms", "Control"), "BeginInvoke", 1);
+        control_class = m_class(forms, "System.Windows.Forms", "Control");
+    }
+    void *control = m_object_new(m_root_domain(), control_class);
+    m_object_init(control);
+    m_invoke(m_method(control_class, "get_Handle", 0), control, NULL, &exc);
+    return exc ? 0 : m_handle_new(control, 0);
+}
 
 #define MAXWIN 256
 static intptr_t win[MAXWIN];
@@ -90,6 +158,7 @@ static uint32_t virtual_key(KeySym s)
 static void *reader(void *arg)
 {
     (void)arg;
+    if (m_thread_attach) m_thread_attach(m_root_domain());
     Display *dpy = XOpenDisplay(NULL);
     int opcode, ev, err, major = 2, minor = 0;
     if (!dpy || !XQueryExtension(dpy, "XInputExtension", &opcode, &ev, &err) ||
@@ -112,9 +181,13 @@ static void *reader(void *arg)
         intptr_t msg = raw->evtype == XI_RawKeyPress ? 0x100 : 0x101;
         XFreeEventData(dpy, &e.xcookie);
         pthread_mutex_lock(&lock);
-        HOOKPROC proc = newest ? newest->proc : NULL;
+        uint32_t control = newest && k.vkCode && npending < MAXKEYS ? newest->control : 0;
+        if (control) { pending[npending].msg = msg; pending[npending++].k = k; }
         pthread_mutex_unlock(&lock);
-        if (proc && k.vkCode) proc(0, msg, &k);
+        if (control) {
+            void *exc = NULL, *args[1] = { m_handle_target(dispatcher) };
+            m_invoke(begin_invoke, m_handle_target(control), args, &exc);
+        }
     }
     return NULL;
 }
@@ -124,6 +197,7 @@ void *SetWindowsHookEx(int idHook, HOOKPROC proc, void *hMod, uint32_t threadId)
     (void)hMod; (void)threadId;
     if (idHook != 13 || !proc) return NULL; /* WH_KEYBOARD_LL only */
     hook *h = malloc(sizeof *h);
+    h->control = make_control();
     pthread_mutex_lock(&lock);
     h->proc = proc;
     h->prev = newest;
