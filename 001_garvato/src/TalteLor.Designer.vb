@@ -1,6 +1,11 @@
 Partial Class TalteLor
     Inherits System.Windows.Forms.Form
 
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If WGFormUtils.RinviaDispose(Me, disposing) Then Return
+        MyBase.Dispose(disposing)
+    End Sub
+
     ' Crea il design dinamico
     Private Sub InitializeComponent()
         Try

@@ -21,6 +21,18 @@ Friend Class WGFormUtils
         escpremutoaltrocontrollo = False
     End Sub
 
+    ''' <summary>
+    ''' Mono ends a modal loop only while its window still exists, so a modal form disposed from
+    ''' inside its own loop is closed first and disposed once the loop has ended. Returns True when
+    ''' the dispose was put off.
+    ''' </summary>
+    Public Shared Function RinviaDispose(finestra As Form, disposing As Boolean) As Boolean
+        If Not (disposing AndAlso finestra.Modal AndAlso finestra.IsHandleCreated) Then Return False
+        finestra.Close()
+        finestra.BeginInvoke(New MethodInvoker(AddressOf finestra.Dispose))
+        Return True
+    End Function
+
     Public Shared Function GetInstance() As WGFormUtils
 
         Try

@@ -110,6 +110,10 @@ Imports System.Runtime.InteropServices
             ShowWindow(fHandle, SW_MAXIMIZE)
         End If
     End Sub
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If WGFormUtils.RinviaDispose(Me, disposing) Then Return
+        MyBase.Dispose(disposing)
+    End Sub
     Protected Overrides Sub WndProc(ByRef m As Message)
         ' Swallowing SC_KEYMENU stops Alt or F10 from opening the window menu and taking focus
         ' away from the list.

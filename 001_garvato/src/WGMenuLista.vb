@@ -164,13 +164,15 @@ Public Class WGMenuLista
         avvia(True)
     End Sub
 
+    ''' <summary>
+    ''' Closes the list: a modal one returns from avvia, any other is disposed.
+    ''' </summary>
     Public Sub abbandona()
         If Me.IsDisposed Then Return
         If Me.InvokeRequired Then
             Me.Invoke(New MethodInvoker(AddressOf abbandona))
         Else
             Me.Close()
-            Me.Dispose()
         End If
     End Sub
 

@@ -5,6 +5,7 @@ Partial Class WGProcessoInCorso
     'Form esegue l'override del metodo Dispose per pulire l'elenco dei componenti.
     <System.Diagnostics.DebuggerNonUserCode()>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If WGFormUtils.RinviaDispose(Me, disposing) Then Return
         Try
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()

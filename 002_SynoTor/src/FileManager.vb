@@ -401,7 +401,7 @@ Friend Class FileManager
             ' Verifica se il percorso è una cartella
             If (System.IO.File.GetAttributes(Path) And FileAttributes.Directory) = FileAttributes.Directory Then
                 ' Se il percorso è una cartella, verifica se si tratta di una risorsa di rete
-                Dim unita As String = Path.Substring(0, 2)
+                Dim unita As String = Path.Substring(0, Math.Min(2, Path.Length))
                 Dim remoteName As New System.Text.StringBuilder(256)
                 Dim lunghezza As Integer = remoteName.Capacity
                 Dim result As Integer = WNetGetConnection(unita, remoteName, lunghezza)

@@ -29,6 +29,7 @@ static int npending;
 
 /* Mono's embedding API, from the running mono process. */
 static void *(*m_root_domain)(void), *(*m_thread_attach)(void *), *(*m_image_loaded)(const char *);
+static void *(*m_enter_safe)(void *), (*m_exit_safe)(void *, void *);
 static void *(*m_class)(void *, const char *, const char *), *(*m_method)(void *, const char *, int);
 static void *(*m_invoke)(void *, void *, void **, void **), *(*m_object_new)(void *, void *);
 static void (*m_object_init)(void *);
@@ -61,6 +62,8 @@ static uint32_t make_control(void)
     void *exc = NULL;
     if (!control_class) {
         if (!MONO(m_root_domain, "mono_get_root_domain") || !MONO(m_thread_attach, "mono_thread_attach") ||
+            !MONO(m_enter_safe, "mono_threads_enter_gc_safe_region_unbalanced") ||
+            !MONO(m_exit_safe, "mono_threads_exit_gc_safe_region_unbalanced") ||
             !MONO(m_image_loaded, "mono_image_loaded") || !MONO(m_class, "mono_class_from_name") ||
             !MONO(m_method, "mono_class_get_method_from_name") || !MONO(m_invoke, "mono_runtime_invoke") ||
             !MONO(m_object_new, "mono_object_new") || !MONO(m_object_init, "mono_runtime_object_init") ||
@@ -158,7 +161,8 @@ static uint32_t virtual_key(KeySym s)
 static void *reader(void *arg)
 {
     (void)arg;
-    if (m_thread_attach) m_thread_attach(m_root_domain());
+    /* Attached to Mono for good, but marked safe for the collector while it waits on X. */
+    void *stack, *cookie = m_thread_attach ? (m_thread_attach(m_root_domain()), m_enter_safe(&stack)) : NULL;
     Display *dpy = XOpenDisplay(NULL);
     int opcode, ev, err, major = 2, minor = 0;
     if (!dpy || !XQueryExtension(dpy, "XInputExtension", &opcode, &ev, &err) ||
@@ -185,8 +189,11 @@ static void *reader(void *arg)
         if (control) { pending[npending].msg = msg; pending[npending++].k = k; }
         pthread_mutex_unlock(&lock);
         if (control) {
-            void *exc = NULL, *args[1] = { m_handle_target(dispatcher) };
+            void *exc = NULL, *args[1];
+            m_exit_safe(cookie, &stack);
+            args[0] = m_handle_target(dispatcher);
             m_invoke(begin_invoke, m_handle_target(control), args, &exc);
+            cookie = m_enter_safe(&stack);
         }
     }
     return NULL;
