@@ -23,13 +23,19 @@ Friend Class WGFormUtils
 
     ''' <summary>
     ''' Mono ends a modal loop only while its window still exists, so a modal form disposed from
-    ''' inside its own loop is closed first and disposed once the loop has ended. Returns True when
-    ''' the dispose was put off.
+    ''' inside its own loop is hidden first, which ends the loop, and disposed once the loop has
+    ''' ended. Returns True when the dispose was put off.
     ''' </summary>
     Public Shared Function RinviaDispose(finestra As Form, disposing As Boolean) As Boolean
         If Not (disposing AndAlso finestra.Modal AndAlso finestra.IsHandleCreated) Then Return False
-        finestra.Close()
-        finestra.BeginInvoke(New MethodInvoker(AddressOf finestra.Dispose))
+        finestra.Hide()
+        Dim attesa As New Timer With {.Interval = 50}
+        AddHandler attesa.Tick, Sub()
+                                    If finestra.Modal Then Return
+                                    attesa.Dispose()
+                                    finestra.Dispose()
+                                End Sub
+        attesa.Start()
         Return True
     End Function
 

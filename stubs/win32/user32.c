@@ -16,11 +16,14 @@
 
 typedef intptr_t (*HOOKPROC)(int nCode, intptr_t wParam, void *lParam);
 typedef struct { uint32_t vkCode, scanCode, flags, time; uintptr_t dwExtraInfo; } KBDLLHOOKSTRUCT;
-typedef struct hook { HOOKPROC proc; struct hook *prev; uint32_t control; } hook;
+/* A hook, with its thread's AppDomain, a control made on that thread and the delegate that runs
+ * dispatch there (both as GC handles). */
+typedef struct hook { HOOKPROC proc; struct hook *prev; void *domain; uint32_t control, dispatcher; } hook;
 
 static pthread_mutex_t lock = PTHREAD_MUTEX_INITIALIZER;
 static hook *newest;
-static int reader_started;
+static int reader_started, reader_ready;
+static pthread_cond_t ready_cond = PTHREAD_COND_INITIALIZER;
 
 /* Keys waiting for the hook's thread. */
 #define MAXKEYS 64
@@ -28,7 +31,9 @@ static struct { intptr_t msg; KBDLLHOOKSTRUCT k; } pending[MAXKEYS];
 static int npending;
 
 /* Mono's embedding API, from the running mono process. */
-static void *(*m_root_domain)(void), *(*m_thread_attach)(void *), *(*m_image_loaded)(const char *);
+static void *(*m_domain_get)(void), *(*m_thread_attach)(void *), *(*m_image_loaded)(const char *);
+static int (*m_domain_set)(void *, int);
+static void *(*m_root_domain)(void);
 static void *(*m_enter_safe)(void *), (*m_exit_safe)(void *, void *);
 static void *(*m_class)(void *, const char *, const char *), *(*m_method)(void *, const char *, int);
 static void *(*m_invoke)(void *, void *, void **, void **), *(*m_object_new)(void *, void *);
@@ -36,8 +41,7 @@ static void (*m_object_init)(void *);
 static void *(*m_class_type)(void *), *(*m_type_object)(void *, void *), *(*m_corlib)(void);
 static uint32_t (*m_handle_new)(void *, int);
 static void *(*m_handle_target)(uint32_t);
-static void *control_class, *begin_invoke;
-static uint32_t dispatcher;
+static void *control_class, *begin_invoke, *invoker, *to_delegate;
 
 #define MONO(f, name) (*(void **)&f = dlsym(RTLD_DEFAULT, name))
 
@@ -56,12 +60,14 @@ static void dispatch(void)
     }
 }
 
-/* Called on the installing thread: finds the API, makes a control there and the delegate. */
-static uint32_t make_control(void)
+/* Called on the installing thread: finds the API, makes the control and the delegate there. */
+static void make_control(hook *h)
 {
     void *exc = NULL;
     if (!control_class) {
-        if (!MONO(m_root_domain, "mono_get_root_domain") || !MONO(m_thread_attach, "mono_thread_attach") ||
+        if (!MONO(m_domain_get, "mono_domain_get") || !MONO(m_domain_set, "mono_domain_set") ||
+            !MONO(m_root_domain, "mono_get_root_domain") ||
+            !MONO(m_thread_attach, "mono_thread_attach") ||
             !MONO(m_enter_safe, "mono_threads_enter_gc_safe_region_unbalanced") ||
             !MONO(m_exit_safe, "mono_threads_exit_gc_safe_region_unbalanced") ||
             !MONO(m_image_loaded, "mono_image_loaded") || !MONO(m_class, "mono_class_from_name") ||
@@ -70,23 +76,24 @@ static uint32_t make_control(void)
             !MONO(m_class_type, "mono_class_get_type") || !MONO(m_type_object, "mono_type_get_object") ||
             !MONO(m_corlib, "mono_get_corlib") || !MONO(m_handle_new, "mono_gchandle_new") ||
             !MONO(m_handle_target, "mono_gchandle_get_target"))
-            return 0;
+            return;
         void *forms = m_image_loaded("System.Windows.Forms");
-        if (!forms) return 0;
-        void *marshal = m_class(m_corlib(), "System.Runtime.InteropServices", "Marshal");
-        void *invoker = m_class(forms, "System.Windows.Forms", "MethodInvoker");
-        void (*fp)(void) = dispatch;
-        void *args[2] = { &fp, m_type_object(m_root_domain(), m_class_type(invoker)) };
-        void *delegate = m_invoke(m_method(marshal, "GetDelegateForFunctionPointer", 2), NULL, args, &exc);
-        if (exc || !delegate) return 0;
-        dispatcher = m_handle_new(delegate, 0);
-        begin_invoke = m_method(m_class(forms, "System.Windows.Forms", "Control"), "BeginInvoke", 1);
+        if (!forms) return;
+        to_delegate = m_method(m_class(m_corlib(), "System.Runtime.InteropServices", "Marshal"), "GetDelegateForFunctionPointer", 2);
+        invoker = m_class(forms, "System.Windows.Forms", "MethodInvoker");
         control_class = m_class(forms, "System.Windows.Forms", "Control");
+        begin_invoke = m_method(control_class, "BeginInvoke", 1);
     }
-    void *control = m_object_new(m_root_domain(), control_class);
+    void (*fp)(void) = dispatch;
+    void *args[2] = { &fp, m_type_object(m_domain_get(), m_class_type(invoker)) };
+    void *delegate = m_invoke(to_delegate, NULL, args, &exc);
+    void *control = m_object_new(m_domain_get(), control_class);
     m_object_init(control);
     m_invoke(m_method(control_class, "get_Handle", 0), control, NULL, &exc);
-    return exc ? 0 : m_handle_new(control, 0);
+    if (exc || !delegate) return;
+    h->domain = m_domain_get();
+    h->dispatcher = m_handle_new(delegate, 0);
+    h->control = m_handle_new(control, 0);
 }
 
 #define MAXWIN 256
@@ -158,6 +165,15 @@ static uint32_t virtual_key(KeySym s)
     return 0;
 }
 
+/* The hook is in place only once the reader listens, so no key pressed after it is lost. */
+static void set_ready(void)
+{
+    pthread_mutex_lock(&lock);
+    reader_ready = 1;
+    pthread_cond_broadcast(&ready_cond);
+    pthread_mutex_unlock(&lock);
+}
+
 static void *reader(void *arg)
 {
     (void)arg;
@@ -166,14 +182,17 @@ static void *reader(void *arg)
     Display *dpy = XOpenDisplay(NULL);
     int opcode, ev, err, major = 2, minor = 0;
     if (!dpy || !XQueryExtension(dpy, "XInputExtension", &opcode, &ev, &err) ||
-        XIQueryVersion(dpy, &major, &minor) != Success)
+        XIQueryVersion(dpy, &major, &minor) != Success) {
+        set_ready();
         return NULL;
+    }
     unsigned char bits[XIMaskLen(XI_LASTEVENT)] = {0};
     XIEventMask mask = { XIAllMasterDevices, sizeof bits, bits };
     XISetMask(bits, XI_RawKeyPress);
     XISetMask(bits, XI_RawKeyRelease);
     XISelectEvents(dpy, DefaultRootWindow(dpy), &mask, 1);
-    XFlush(dpy);
+    XSync(dpy, False);
+    set_ready();
     for (;;) {
         XEvent e;
         XNextEvent(dpy, &e);
@@ -185,14 +204,16 @@ static void *reader(void *arg)
         intptr_t msg = raw->evtype == XI_RawKeyPress ? 0x100 : 0x101;
         XFreeEventData(dpy, &e.xcookie);
         pthread_mutex_lock(&lock);
-        uint32_t control = newest && k.vkCode && npending < MAXKEYS ? newest->control : 0;
-        if (control) { pending[npending].msg = msg; pending[npending++].k = k; }
+        hook to = newest && k.vkCode && npending < MAXKEYS ? *newest : (hook){0};
+        if (to.control) { pending[npending].msg = msg; pending[npending++].k = k; }
         pthread_mutex_unlock(&lock);
-        if (control) {
+        if (to.control) {
             void *exc = NULL, *args[1];
             m_exit_safe(cookie, &stack);
-            args[0] = m_handle_target(dispatcher);
-            m_invoke(begin_invoke, m_handle_target(control), args, &exc);
+            m_domain_set(to.domain, 0);
+            args[0] = m_handle_target(to.dispatcher);
+            m_invoke(begin_invoke, m_handle_target(to.control), args, &exc);
+            m_domain_set(m_root_domain(), 0); /* never held in a domain that may be unloaded */
             cookie = m_enter_safe(&stack);
         }
     }
@@ -203,8 +224,8 @@ void *SetWindowsHookEx(int idHook, HOOKPROC proc, void *hMod, uint32_t threadId)
 {
     (void)hMod; (void)threadId;
     if (idHook != 13 || !proc) return NULL; /* WH_KEYBOARD_LL only */
-    hook *h = malloc(sizeof *h);
-    h->control = make_control();
+    hook *h = calloc(1, sizeof *h);
+    make_control(h);
     pthread_mutex_lock(&lock);
     h->proc = proc;
     h->prev = newest;
@@ -213,6 +234,7 @@ void *SetWindowsHookEx(int idHook, HOOKPROC proc, void *hMod, uint32_t threadId)
         pthread_t t;
         reader_started = pthread_create(&t, NULL, reader, NULL) == 0;
         if (reader_started) pthread_detach(t);
+        while (reader_started && !reader_ready) pthread_cond_wait(&ready_cond, &lock);
     }
     pthread_mutex_unlock(&lock);
     return h;

@@ -1,6 +1,7 @@
 ''' <summary>
-''' Drives a form as the keyboard does: Premi passes a key through the same pre-processing
-''' (ProcessCmdKey) as a real key press; Sposta moves the cursor of the focused list.
+''' Drives forms as the keyboard does: Premi passes a key through the same pre-processing
+''' (ProcessCmdKey) as a real key press, Sposta and Apri move the cursor of the focused list, and
+''' Xdotool presses real keys on the X display, where the keyboard hook reads them.
 ''' </summary>
 Friend Module Tastiera
     Private Function Attivo(finestra As Form) As Control
@@ -22,4 +23,35 @@ Friend Module Tastiera
     Public Sub Sposta(finestra As Form, indice As Integer)
         CType(Attivo(finestra), ListBox).SelectedIndex = indice
     End Sub
+
+    ''' <summary>
+    ''' Puts the cursor on the entry with this text and presses Enter.
+    ''' </summary>
+    Public Sub Apri(finestra As Form, testo As String)
+        Dim lista = CType(Attivo(finestra), ListBox)
+        lista.SelectedIndex = lista.Items.IndexOf(testo)
+        Premi(finestra, Keys.Enter)
+    End Sub
+
+    Public Function Voci(finestra As Form) As List(Of String)
+        Return CType(Attivo(finestra), ListBox).Items.Cast(Of Object)().Select(Function(v) v.ToString()).ToList()
+    End Function
+
+    Public Sub Xdotool(argomenti As String)
+        Using processo = Process.Start(New ProcessStartInfo("xdotool", argomenti) With {.UseShellExecute = False})
+            processo.WaitForExit()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Lets the forms run until condizione holds, for ten seconds at most.
+    ''' </summary>
+    Public Function Attendi(condizione As Func(Of Boolean)) As Boolean
+        Dim limite = DateTime.Now.AddSeconds(10)
+        Do Until condizione() OrElse DateTime.Now > limite
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        Return condizione()
+    End Function
 End Module
