@@ -75,8 +75,8 @@ Public Class MenuComune
             Dim nome As String = campi.RecuperaValore("c.comune")
             campi.Dispose()
             Dim elenco As List(Of ComuneElenco) = databasecom.CercaPerNome(nome)
-            If elenco IsNot Nothing Then
-                If elenco.Count > 0 Then
+            If elenco.Count > 0 Then
+                If elenco.Count > 1 Then
                     elencocomuni = New GarvaTo.WGMenuLista
                     elencocomuni.ImpostaTitolo("Elenco Comuni")
                     elencocomuni.multiselezioneconsentita = False
