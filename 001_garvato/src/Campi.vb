@@ -240,7 +240,7 @@ Public Class Campi
             Show()
             Return True
         Else
-            ShowDialog()
+            WGFormUtils.MostraModale(Me)
             Return True
         End If
     End Function

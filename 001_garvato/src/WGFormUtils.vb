@@ -39,6 +39,21 @@ Friend Class WGFormUtils
         Return True
     End Function
 
+    ''' <summary>
+    ''' Shows finestra as a modal dialog and, when it ends, leaves the windows as Windows does: Mono
+    ''' gives back the windows a dialog disabled only through FormClosed, which a dialog that cancels
+    ''' FormClosing never raises, and it activates the owner even over a window opened meanwhile.
+    ''' </summary>
+    Public Shared Sub MostraModale(finestra As Form)
+        Dim aperte = Application.OpenForms.Cast(Of Form)().ToList()
+        finestra.ShowDialog()
+        For Each attiva In aperte.Where(Function(f) Not f.IsDisposed AndAlso f IsNot finestra)
+            attiva.Enabled = True
+        Next
+        Dim nuova = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) Not aperte.Contains(f) AndAlso f.Visible)
+        If nuova IsNot Nothing Then nuova.Activate()
+    End Sub
+
     Public Shared Function GetInstance() As WGFormUtils
 
         Try

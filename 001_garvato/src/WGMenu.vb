@@ -69,6 +69,14 @@ Public Class WGMenu
         End If
     End Sub
 
+    ''' <summary>
+    ''' Coming back to the menu puts the cursor back on its entries.
+    ''' </summary>
+    Protected Overrides Sub OnActivated(e As EventArgs)
+        MyBase.OnActivated(e)
+        menuvoci.Menuvoci.Focus()
+    End Sub
+
     Private Sub chiudimenu(sender As Object, e As EventArgs) Handles menuvoci.chiudi
         Me.Close()
     End Sub

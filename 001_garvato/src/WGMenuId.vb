@@ -208,7 +208,7 @@ Imports System.Runtime.InteropServices
                 ' method.
                 menuvoci.SelectedIndex = 0
                 ' Blocks until the dialog closes, and the events are raised while it is open.
-                Me.ShowDialog()
+                WGFormUtils.MostraModale(Me)
             Catch ex As Exception
                 If Debugger.IsAttached Then
                     Throw

@@ -144,7 +144,7 @@ Public Class WGMenuLista
                 If lettura.nvdarunning = False Then lettura.LeggiTesto(titololb.Text)
                 lista.Focus()
                 If dialog Then
-                    Me.ShowDialog()
+                    WGFormUtils.MostraModale(Me)
                 Else
                     Me.Show()
                     Me.Activate()
@@ -174,6 +174,14 @@ Public Class WGMenuLista
         Else
             Me.Close()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Coming back to the list puts the cursor back on it, or on the options when they are open.
+    ''' </summary>
+    Protected Overrides Sub OnActivated(e As EventArgs)
+        MyBase.OnActivated(e)
+        If MenuOpzioniAperto Then menuopzioni.Focus() Else lista.Focus()
     End Sub
 
     Private Sub apriopzioni()

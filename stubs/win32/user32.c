@@ -177,8 +177,18 @@ static void set_ready(void)
 static void *reader(void *arg)
 {
     (void)arg;
-    /* Attached to Mono for good, but marked safe for the collector while it waits on X. */
-    void *stack, *cookie = m_thread_attach ? (m_thread_attach(m_root_domain()), m_enter_safe(&stack)) : NULL;
+    /* Attached to Mono for good, as a background thread that does not keep the program alive, and
+     * marked safe for the collector while it waits on X. */
+    void *stack, *cookie = NULL;
+    if (m_thread_attach) {
+        m_thread_attach(m_root_domain());
+        void *thread_class = m_class(m_corlib(), "System.Threading", "Thread"), *yes_arg[1];
+        char yes = 1;
+        void *self = m_invoke(m_method(thread_class, "get_CurrentThread", 0), NULL, NULL, NULL);
+        yes_arg[0] = &yes;
+        m_invoke(m_method(thread_class, "set_IsBackground", 1), self, yes_arg, NULL);
+        cookie = m_enter_safe(&stack);
+    }
     Display *dpy = XOpenDisplay(NULL);
     int opcode, ev, err, major = 2, minor = 0;
     if (!dpy || !XQueryExtension(dpy, "XInputExtension", &opcode, &ev, &err) ||
