@@ -392,10 +392,7 @@ Public Class TalteLor
         Try
             ' Alt is read from the live keyboard state, not from keyData, so any key pressed while
             ' Alt is held also opens the options menu.
-            If My.Computer.Keyboard.AltKeyDown Then
-                apriopzioni()
-                Return True
-            End If
+            If My.Computer.Keyboard.AltKeyDown Then apriopzioni()
 
             If keyData = Keys.Enter Then
                 ' Another control that already handled this Enter sets the shared flag; it is
@@ -461,7 +458,7 @@ Public Class TalteLor
                     End If
                 End If
             End If
-            ' Every key other than Alt, Up and Down reaches the Else below and disposes the form,
+            ' Every key other than Up and Down reaches the Else below and disposes the form,
             ' including Enter and Escape after the branches above have run.
             If keyData = Keys.Up Then
                 lettura.LeggiTesto(labelmessaggio.Text)

@@ -44,10 +44,10 @@ Friend Module Tastiera
     End Sub
 
     ''' <summary>
-    ''' Lets the forms run until condizione holds, for ten seconds at most.
+    ''' Lets the forms run until condizione holds, for ten seconds at most or the given milliseconds.
     ''' </summary>
-    Public Function Attendi(condizione As Func(Of Boolean)) As Boolean
-        Dim limite = DateTime.Now.AddSeconds(10)
+    Public Function Attendi(condizione As Func(Of Boolean), Optional millisecondi As Integer = 10000) As Boolean
+        Dim limite = DateTime.Now.AddMilliseconds(millisecondi)
         Do Until condizione() OrElse DateTime.Now > limite
             Application.DoEvents()
             Threading.Thread.Sleep(20)
