@@ -11,7 +11,7 @@ Imports System.Text
 ''' </summary>
 Friend Class WikipediaAPI
 
-    Private Const apiUrl As String = "https://it.wikipedia.org/w/api.php"
+    Private ReadOnly apiUrl As String = If(Environment.GetEnvironmentVariable("SYNOTOR_WIKIPEDIA"), "https://it.wikipedia.org/w/api.php")
     ''' <summary>
     ''' Cerca i termini forniti in wikipedia e ritorna una List(of Wikipedia)
     ''' </summary>

@@ -7,7 +7,7 @@ Public Class connessione
     Public Function VerificaConnessione() As Boolean
         Try
             Using ping As New Ping()
-                Dim reply As PingReply = ping.Send("www.google.com")
+                Dim reply As PingReply = ping.Send(If(Environment.GetEnvironmentVariable("SYNOTOR_PING"), "www.google.com"))
                 Return reply.Status = IPStatus.Success
             End Using
         Catch ex As Exception

@@ -54,9 +54,9 @@ Module iniziale
             Dim r = conn.VerificaConnessione
             If r = True Then
                 Dim appPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "garvato.dll")
-                Dim dllurl As String = "https://downloads.example/app/garvato.dll"
+                Dim dllurl As String = If(Environment.GetEnvironmentVariable("SYNOTOR_AGGIORNAMENTI"), "https://downloads.example/app/") & "garvato.dll"
                 Dim updaterPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WGUpdater.exe")
-                Dim updaterurl As String = "https://downloads.example/app/WGUpdater.exe"
+                Dim updaterurl As String = If(Environment.GetEnvironmentVariable("SYNOTOR_AGGIORNAMENTI"), "https://downloads.example/app/") & "WGUpdater.exe"
                 Try
                     Dim request As HttpWebRequest = WebRequest.Create(dllurl)
                     request.Method = "HEAD"
@@ -114,6 +114,7 @@ Module iniziale
             menu.aggiungi("Web", AddressOf web)
             menu.aggiungi("Consulta data e ora attuali", AddressOf orario)
             menu.aggiungi("Ricerca informazioni comune", AddressOf dbcomuni)
+            menu.aggiungi("Media player", AddressOf mediaplayer)
             If finestraapparsa = True Then
                 menu.avvia("Menù iniziale")
             Else
@@ -126,6 +127,9 @@ Module iniziale
 
             End If
 
+        End Sub
+        Private Sub mediaplayer()
+            Dim _player As New MediaPlayer
         End Sub
         Private Sub dbcomuni()
             Dim _menucomuni As New MenuComune()

@@ -124,6 +124,7 @@ Public Class MenuNote
             ' On success the notes are read again and passed to the open list. When none remain,
             ' the list is closed.
             Dim lista As New List(Of Nota)
+            listanote.pulisci()
             lista.AddRange(note.RecuperaElencoNote())
             If lista.Count > 0 Then
                 For Each n As Nota In lista
@@ -204,6 +205,7 @@ Public Class MenuNote
                 Dim lista As New List(Of Nota)
                 ' After deleting, the remaining notes are read again. Deleting the last one closes
                 ' the list.
+                listanote.pulisci()
                 lista.AddRange(note.RecuperaElencoNote())
                 If lista.Count > 0 Then
                     For Each n As Nota In lista

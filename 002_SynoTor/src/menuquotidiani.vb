@@ -21,13 +21,13 @@ Public Class MenuQuotidiani
     Private Sub nelquotidiano()
         ' The constructor opens the menu itself, so the local instance needs no further call. The
         ' URL must end with "/", because the API path is appended to it.
-        Dim mq As New MenuQuotidiano("https://www.nelquotidiano.news/", "Nelquotidiano.news")
+        Dim mq As New MenuQuotidiano(If(Environment.GetEnvironmentVariable("SYNOTOR_NELQUOTIDIANO"), "https://www.nelquotidiano.news/"), "Nelquotidiano.news")
     End Sub
     ''' <summary>
     ''' Avvio del menu per il quotidiano UniversalAccess.it
     ''' </summary>
     Private Sub universalaccess()
-        Dim mq As New MenuQuotidiano("https://universalaccess.it/", "UniversalAccess")
+        Dim mq As New MenuQuotidiano(If(Environment.GetEnvironmentVariable("SYNOTOR_UNIVERSALACCESS"), "https://universalaccess.it/"), "UniversalAccess")
     End Sub
 End Class
 ''' <summary>
