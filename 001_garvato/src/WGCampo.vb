@@ -215,14 +215,15 @@ Public Class WGCampo
         End Try
     End Sub
     ''' <summary>
-    ''' Removes the handlers added in Load and the keyboard hook before Dispose. While the hook is
-    ''' still set, Left Alt would call apriopzioni on a disposed form.
+    ''' Removes the handlers added in Load, the keyboard hook and the focus timer before Dispose.
+    ''' While the hook is still set, Left Alt would call apriopzioni on a disposed form.
     ''' </summary>
     Public Sub chiudi()
         Try
             RemoveHandler menuopzioni.SelectedIndexChanged, AddressOf menuopzioni_SelectedIndexChanged
             RemoveHandler campo.KeyPress, AddressOf numericocontrollo
             UnhookWindowsHookEx(_hookID)
+            controlloTimer.Stop()
             Me.Dispose()
         Catch ex As Exception
             If Debugger.IsAttached Then
@@ -776,6 +777,7 @@ Public Class WGCampo
                     ' The hook is removed before Dispose so its callback cannot reach the disposed
                     ' form.
                     UnhookWindowsHookEx(_hookID)
+                    controlloTimer.Stop()
                     Me.Dispose()
 
                 Else
@@ -820,6 +822,8 @@ Public Class WGCampo
             End If
         Catch ex As ObjectDisposedException
             ' Gestione dell'errore quando il controllo è stato disposto
+        Catch ex As InvalidOperationException When Me.IsDisposed
+            ' Mono reports an Invoke on a disposed form this way instead of ObjectDisposedException.
         Catch ex As Exception
             If Debugger.IsAttached Then
                 Throw
@@ -888,6 +892,8 @@ Public Class WGCampo
             End If
         Catch ex As ObjectDisposedException
             ' Gestione dell'errore quando il controllo è stato disposto
+        Catch ex As InvalidOperationException When Me.IsDisposed
+            ' Mono reports an Invoke on a disposed form this way instead of ObjectDisposedException.
         Catch ex As Exception
             If Debugger.IsAttached Then
                 Throw
