@@ -27,16 +27,13 @@ Public Class Logger
                 Directory.CreateDirectory(logDirectory)
             End If
 
-            If Not File.Exists(logFilePath) Then
-                Using File.Create(logFilePath)
-                End Using
-            End If
-
-            Using writer As New StreamWriter(logFilePath, True)
+            ' The check writes and deletes a file of its own, so today's log is kept.
+            Dim fileVerifica As String = Path.Combine(logDirectory, "verifica.tmp")
+            Using writer As New StreamWriter(fileVerifica, True)
                 writer.WriteLine("Test di permessi di scrittura - " & DateTime.Now)
             End Using
 
-            File.Delete(logFilePath)
+            File.Delete(fileVerifica)
 
             Return True
 

@@ -48,6 +48,7 @@ Public Class MessaggiTests
         Dim spostato = Path.Combine(cartella, "log precedenti", settimana, ieri)
         Assert.False(File.Exists(Path.Combine(cartella, ieri)))
         Assert.Equal("ieri", File.ReadAllText(spostato))
+        Dim altro As New Logger
         Assert.Contains("voce di prova", File.ReadAllText(Path.Combine(cartella, Date.Now.ToString("yyyy-MM-dd") & ".txt")))
         File.Delete(spostato)
     End Sub
