@@ -244,8 +244,8 @@ Public Class TalteLor
     'Aggiorna l'altezza del menù in base alle voci che ci sono
     Private Sub AggiornaAltezzaListBox(ByVal listBox As ListBox)
         Try
-            Dim itemHeight As Integer = 20 ' Altezza di una riga
-            Dim marginMargin As Integer = 2 ' Margine per evitare tagli
+            Dim itemHeight As Integer = listBox.ItemHeight ' Altezza di una riga
+            Dim marginMargin As Integer = listBox.Height - listBox.ClientSize.Height + 2 ' Margine per evitare tagli
             ' Imposta l'altezza della ListBox in base al numero di elementi
             listBox.Height = CInt(listBox.Items.Count * itemHeight + marginMargin)
 
@@ -392,7 +392,10 @@ Public Class TalteLor
         Try
             ' Alt is read from the live keyboard state, not from keyData, so any key pressed while
             ' Alt is held also opens the options menu.
-            If My.Computer.Keyboard.AltKeyDown Then apriopzioni()
+            If My.Computer.Keyboard.AltKeyDown Then
+                apriopzioni()
+                Return True
+            End If
 
             If keyData = Keys.Enter Then
                 ' Another control that already handled this Enter sets the shared flag; it is
@@ -458,7 +461,7 @@ Public Class TalteLor
                     End If
                 End If
             End If
-            ' Every key other than Up and Down reaches the Else below and disposes the form,
+            ' Every key other than Alt, Up and Down reaches the Else below and disposes the form,
             ' including Enter and Escape after the branches above have run.
             If keyData = Keys.Up Then
                 lettura.LeggiTesto(labelmessaggio.Text)
