@@ -3,7 +3,7 @@
  * (WH_KEYBOARD_LL) is fed by a thread that reads XInput2 raw key events from $DISPLAY; as on
  * Windows, the newest hook is called, with Windows virtual-key codes and WM_KEYDOWN / WM_KEYUP, on
  * the thread that installed it: the key is handed over with Control.BeginInvoke on a control made
- * on that thread, through Mono's embedding API. */
+ * on that thread, through Mono's embedding API, which also lets ShowWindow maximize a form. */
 #include <dlfcn.h>
 #include <pthread.h>
 #include <stdint.h>
@@ -41,7 +41,7 @@ static void (*m_object_init)(void *);
 static void *(*m_class_type)(void *), *(*m_type_object)(void *, void *), *(*m_corlib)(void);
 static uint32_t (*m_handle_new)(void *, int);
 static void *(*m_handle_target)(uint32_t);
-static void *control_class, *begin_invoke, *invoker, *to_delegate;
+static void *control_class, *form_class, *begin_invoke, *invoker, *to_delegate;
 
 #define MONO(f, name) (*(void **)&f = dlsym(RTLD_DEFAULT, name))
 
@@ -60,30 +60,37 @@ static void dispatch(void)
     }
 }
 
-/* Called on the installing thread: finds the API, makes the control and the delegate there. */
+/* Finds Mono's embedding API and the Windows Forms members used here, once. */
+static int mono_api(void)
+{
+    if (control_class) return 1;
+    if (!MONO(m_domain_get, "mono_domain_get") || !MONO(m_domain_set, "mono_domain_set") ||
+        !MONO(m_root_domain, "mono_get_root_domain") ||
+        !MONO(m_thread_attach, "mono_thread_attach") ||
+        !MONO(m_enter_safe, "mono_threads_enter_gc_safe_region_unbalanced") ||
+        !MONO(m_exit_safe, "mono_threads_exit_gc_safe_region_unbalanced") ||
+        !MONO(m_image_loaded, "mono_image_loaded") || !MONO(m_class, "mono_class_from_name") ||
+        !MONO(m_method, "mono_class_get_method_from_name") || !MONO(m_invoke, "mono_runtime_invoke") ||
+        !MONO(m_object_new, "mono_object_new") || !MONO(m_object_init, "mono_runtime_object_init") ||
+        !MONO(m_class_type, "mono_class_get_type") || !MONO(m_type_object, "mono_type_get_object") ||
+        !MONO(m_corlib, "mono_get_corlib") || !MONO(m_handle_new, "mono_gchandle_new") ||
+        !MONO(m_handle_target, "mono_gchandle_get_target"))
+        return 0;
+    void *forms = m_image_loaded("System.Windows.Forms");
+    if (!forms) return 0;
+    to_delegate = m_method(m_class(m_corlib(), "System.Runtime.InteropServices", "Marshal"), "GetDelegateForFunctionPointer", 2);
+    invoker = m_class(forms, "System.Windows.Forms", "MethodInvoker");
+    form_class = m_class(forms, "System.Windows.Forms", "Form");
+    control_class = m_class(forms, "System.Windows.Forms", "Control");
+    begin_invoke = m_method(control_class, "BeginInvoke", 1);
+    return 1;
+}
+
+/* Called on the installing thread: makes the control and the delegate there. */
 static void make_control(hook *h)
 {
     void *exc = NULL;
-    if (!control_class) {
-        if (!MONO(m_domain_get, "mono_domain_get") || !MONO(m_domain_set, "mono_domain_set") ||
-            !MONO(m_root_domain, "mono_get_root_domain") ||
-            !MONO(m_thread_attach, "mono_thread_attach") ||
-            !MONO(m_enter_safe, "mono_threads_enter_gc_safe_region_unbalanced") ||
-            !MONO(m_exit_safe, "mono_threads_exit_gc_safe_region_unbalanced") ||
-            !MONO(m_image_loaded, "mono_image_loaded") || !MONO(m_class, "mono_class_from_name") ||
-            !MONO(m_method, "mono_class_get_method_from_name") || !MONO(m_invoke, "mono_runtime_invoke") ||
-            !MONO(m_object_new, "mono_object_new") || !MONO(m_object_init, "mono_runtime_object_init") ||
-            !MONO(m_class_type, "mono_class_get_type") || !MONO(m_type_object, "mono_type_get_object") ||
-            !MONO(m_corlib, "mono_get_corlib") || !MONO(m_handle_new, "mono_gchandle_new") ||
-            !MONO(m_handle_target, "mono_gchandle_get_target"))
-            return;
-        void *forms = m_image_loaded("System.Windows.Forms");
-        if (!forms) return;
-        to_delegate = m_method(m_class(m_corlib(), "System.Runtime.InteropServices", "Marshal"), "GetDelegateForFunctionPointer", 2);
-        invoker = m_class(forms, "System.Windows.Forms", "MethodInvoker");
-        control_class = m_class(forms, "System.Windows.Forms", "Control");
-        begin_invoke = m_method(control_class, "BeginInvoke", 1);
-    }
+    if (!mono_api()) return;
     void (*fp)(void) = dispatch;
     void *args[2] = { &fp, m_type_object(m_domain_get(), m_class_type(invoker)) };
     void *delegate = m_invoke(to_delegate, NULL, args, &exc);
@@ -131,7 +138,18 @@ int32_t SetWindowLong(intptr_t hwnd, int index, int32_t value)
     return old;
 }
 
-int ShowWindow(intptr_t hwnd, int cmd) { (void)hwnd; (void)cmd; return 1; }
+/* SW_MAXIMIZE maximizes the form that owns the window; other commands only answer success. */
+int ShowWindow(intptr_t hwnd, int cmd)
+{
+    if (cmd == 3 && mono_api()) {
+        void *args[1] = { &hwnd }, *exc = NULL;
+        void *form = m_invoke(m_method(control_class, "FromHandle", 1), NULL, args, &exc);
+        int32_t maximized = 2; /* FormWindowState.Maximized */
+        args[0] = &maximized;
+        if (form && !exc) m_invoke(m_method(form_class, "set_WindowState", 1), form, args, &exc);
+    }
+    return 1;
+}
 
 static uint32_t virtual_key(KeySym s)
 {
