@@ -31,7 +31,7 @@ Public Class FileSystemTests
             File.WriteAllText(Path.Combine(cartella, nome), nome)
         Next
         Dim gestore As New FileManager
-        Dim lista = Application.OpenForms(Application.OpenForms.Count - 1)
+        Dim lista = Application.OpenForms.OfType(Of garvato.WGMenuLista)().Last()
         Tastiera.Apri(lista, "/")
         For Each parte In cartella.Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
             Tastiera.Apri(lista, parte)

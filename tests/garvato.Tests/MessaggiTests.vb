@@ -14,7 +14,7 @@ Public Class MessaggiTests
             Dim scelta As New Timer With {.Interval = 100}
             AddHandler scelta.Tick, Sub()
                                         scelta.Stop()
-                                        Dim menu = Application.OpenForms(Application.OpenForms.Count - 1)
+                                        Dim menu = Application.OpenForms.OfType(Of WGMenuId)().Last()
                                         Tastiera.Sposta(menu, voce)
                                         Tastiera.Premi(menu, Keys.Enter)
                                     End Sub
@@ -28,7 +28,10 @@ Public Class MessaggiTests
     Public Sub ProcessoInCorsoSiChiudeDaUnAltroThread()
         Dim processo As New WGProcessoInCorso
         Dim lavoro As New Threading.Thread(Sub()
-                                               Threading.Thread.Sleep(300)
+                                               Do Until processo.Visible
+                                                   Threading.Thread.Sleep(50)
+                                               Loop
+                                               Threading.Thread.Sleep(200)
                                                processo.Fine()
                                            End Sub)
         lavoro.Start()
