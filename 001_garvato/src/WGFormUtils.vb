@@ -28,14 +28,18 @@ Friend Class WGFormUtils
     ''' </summary>
     Public Shared Function RinviaDispose(finestra As Form, disposing As Boolean) As Boolean
         If Not (disposing AndAlso finestra.Modal AndAlso finestra.IsHandleCreated) Then Return False
-        finestra.Hide()
-        Dim attesa As New Timer With {.Interval = 50}
-        AddHandler attesa.Tick, Sub()
-                                    If finestra.Modal Then Return
-                                    attesa.Dispose()
-                                    finestra.Dispose()
-                                End Sub
-        attesa.Start()
+        ' BeginInvoke, because the call can come from another thread.
+        finestra.BeginInvoke(New MethodInvoker(
+            Sub()
+                finestra.Hide()
+                Dim attesa As New Timer With {.Interval = 50}
+                AddHandler attesa.Tick, Sub()
+                                            If finestra.Modal Then Return
+                                            attesa.Dispose()
+                                            finestra.Dispose()
+                                        End Sub
+                attesa.Start()
+            End Sub))
         Return True
     End Function
 
