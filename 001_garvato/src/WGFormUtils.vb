@@ -23,14 +23,17 @@ Friend Class WGFormUtils
 
     ''' <summary>
     ''' Mono ends a modal loop only while its window still exists, so a modal form disposed from
-    ''' inside its own loop is hidden first, which ends the loop, and disposed once the loop has
-    ''' ended. Returns True when the dispose was put off.
+    ''' inside its own loop (or from another thread) is closed first, which ends the loop, and
+    ''' disposed once the loop has ended. Returns True when the dispose was put off.
     ''' </summary>
     Public Shared Function RinviaDispose(finestra As Form, disposing As Boolean) As Boolean
         If Not (disposing AndAlso finestra.Modal AndAlso finestra.IsHandleCreated) Then Return False
         ' BeginInvoke, because the call can come from another thread.
         finestra.BeginInvoke(New MethodInvoker(
             Sub()
+                ' Close raises FormClosed, through which Mono gives back the windows the dialog
+                ' disabled; Hide ends the loop also where FormClosing is cancelled.
+                finestra.Close()
                 finestra.Hide()
                 Dim attesa As New Timer With {.Interval = 50}
                 AddHandler attesa.Tick, Sub()
