@@ -1,5 +1,6 @@
 ' Stand-in for WGMediaPlayer.dll, the maker's media player, not the player itself: a form that lists
 ' the queued media and plays nothing. Esc closes it; closing raises chiudiplayer and chiusura.
+Imports System.Linq
 Imports System.Windows.Forms
 
 Namespace WGMediaPlayer
@@ -30,7 +31,9 @@ Namespace WGMediaPlayer
             Text = titolo
             Console.Out.WriteLine(titolo & ": " & elenco.Items.Count & " elementi")
             If elenco.Items.Count > 0 Then elenco.SelectedIndex = 0
-            If dialog Then ShowDialog() Else Show()
+            ' Under Mono a modal window on screen keeps the focus from any other, so the player then
+            ' runs as a dialog too, to be usable from the keyboard.
+            If dialog OrElse Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Modal) Then ShowDialog() Else Show()
         End Sub
 
         Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
