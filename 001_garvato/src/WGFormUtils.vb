@@ -47,6 +47,19 @@ Friend Class WGFormUtils
     End Function
 
     ''' <summary>
+    ''' Lays out a full-screen window of the library: SynoTor's caption, no window buttons, and the
+    ''' title in large bold type across the top.
+    ''' </summary>
+    Public Shared Sub PreparaFinestra(finestra As Form, titolo As Label)
+        finestra.Text = "SynoTor"
+        finestra.ControlBox = False
+        finestra.WindowState = FormWindowState.Maximized
+        titolo.AutoSize = True
+        titolo.Dock = DockStyle.Top
+        titolo.Font = New Font("arial", 30, FontStyle.Bold)
+    End Sub
+
+    ''' <summary>
     ''' Shows finestra as a modal dialog and, when it ends, leaves the windows as Windows does: Mono
     ''' gives back the windows a dialog disabled only through FormClosed, which a dialog that cancels
     ''' FormClosing never raises, and it activates the owner even over a window opened meanwhile.

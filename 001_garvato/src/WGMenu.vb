@@ -15,12 +15,7 @@ Public Class WGMenu
 
     Public Sub New()
         Try
-            Me.Text = "SynoTor"
-            Me.ControlBox = False
-            Me.WindowState = FormWindowState.Maximized
-            titololb.AutoSize = True
-            titololb.Dock = DockStyle.Top
-            titololb.Font = New Font("arial", 30, FontStyle.Bold)
+            WGFormUtils.PreparaFinestra(Me, titololb)
             Me.Controls.Add(menuvoci)
             Me.Controls.Add(titololb)
         Catch ex As Exception

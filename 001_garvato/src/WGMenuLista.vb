@@ -34,12 +34,7 @@ Public Class WGMenuLista
 
     Public Sub New()
         Try
-            Me.Text = "SynoTor"
-            Me.ControlBox = False
-            Me.WindowState = FormWindowState.Maximized
-            titololb.AutoSize = True
-            titololb.Dock = DockStyle.Top
-            titololb.Font = New Font("arial", 30, FontStyle.Bold)
+            WGFormUtils.PreparaFinestra(Me, titololb)
             lista.Dock = DockStyle.Fill
             menuopzioni.Dock = DockStyle.Fill
             menuopzioni.Visible = False
