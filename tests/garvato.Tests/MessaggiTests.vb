@@ -5,6 +5,21 @@ Imports System.IO
 ''' </summary>
 Public Class MessaggiTests
     <Fact>
+    Public Sub AltEInvioCopianoIlMessaggio()
+        Dim messaggio As New TalteLor(False)
+        messaggio.Messaggio("Testo da copiare")
+        Dim tasti As New Threading.Thread(Sub()
+                                              Threading.Thread.Sleep(1000)
+                                              Tastiera.Xdotool("key alt")
+                                              Threading.Thread.Sleep(500)
+                                              Tastiera.Xdotool("key Return")
+                                          End Sub)
+        tasti.Start()
+        messaggio.ShowDialog()
+        Assert.Equal("Testo da copiare. Premere un tasto per continuare", Clipboard.GetText())
+    End Sub
+
+    <Fact>
     Public Sub DomandaRispondeSiNoEAnnulla()
         Dim risposte As New List(Of DialogResult)
         For indice = 0 To 2
