@@ -21,4 +21,29 @@ Public Class ComuniTests
         File.Delete(csv)
         File.Delete(xml)
     End Sub
+
+    ''' <summary>
+    ''' A name typed in the search that matches nothing is answered with the message.
+    ''' </summary>
+    <Fact>
+    Public Sub RicercaSenzaRisultatiDiceNessunComuneTrovato()
+        Dim dati = Path.Combine(Application.StartupPath, "data", "comuni.xml")
+        Dim copiato = Not File.Exists(dati)
+        If copiato Then
+            Directory.CreateDirectory(Path.GetDirectoryName(dati))
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "comuni.xml"), dati)
+        End If
+        Dim uscita As New StringWriter
+        Dim console = System.Console.Out
+        System.Console.SetOut(uscita)
+        Tastiera.DopoFinestra(Of garvato.Campi)("type Atlantide", "key Return")
+        Tastiera.DopoFinestra(Of garvato.TalteLor)("key Return")
+        Try
+            Dim ricerca As New MenuComune
+        Finally
+            System.Console.SetOut(console)
+            If copiato Then File.Delete(dati)
+        End Try
+        Assert.Contains("Nessun comune trovato. Premere un tasto per continuare", uscita.ToString())
+    End Sub
 End Class

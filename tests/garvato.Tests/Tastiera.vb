@@ -44,6 +44,32 @@ Friend Module Tastiera
     End Sub
 
     ''' <summary>
+    ''' From a worker thread, once a form of type T is shown, presses each key sequence on the X
+    ''' display, while the test's thread runs the forms.
+    ''' </summary>
+    Public Sub DopoFinestra(Of T As Form)(ParamArray tasti As String())
+        Dim lavoro As New Threading.Thread(Sub()
+                                               Dim limite = DateTime.Now.AddSeconds(10)
+                                               Do Until Mostrata(Of T)() OrElse DateTime.Now > limite
+                                                   Threading.Thread.Sleep(50)
+                                               Loop
+                                               Threading.Thread.Sleep(300)
+                                               For Each tasto In tasti
+                                                   Xdotool(tasto)
+                                               Next
+                                           End Sub)
+        lavoro.Start()
+    End Sub
+
+    Private Function Mostrata(Of T As Form)() As Boolean
+        Try
+            Return Application.OpenForms.OfType(Of T)().Any(Function(finestra) finestra.Visible)
+        Catch ex As InvalidOperationException
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Lets the forms run until condizione holds, for ten seconds at most or the given milliseconds.
     ''' </summary>
     Public Function Attendi(condizione As Func(Of Boolean), Optional millisecondi As Integer = 10000) As Boolean
