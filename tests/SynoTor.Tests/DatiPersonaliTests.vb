@@ -32,4 +32,59 @@ Public Class DatiPersonaliTests
         Assert.True(note.EliminaNota(id))
         Assert.DoesNotContain(note.RecuperaElencoNote(), Function(n) n.Id = id)
     End Sub
+
+    ''' <summary>
+    ''' After a note is deleted from the open list, the list holds each remaining note once.
+    ''' </summary>
+    <Fact>
+    Public Sub ListaNoteDopoEliminazioneTieneLeAltre()
+        Dim note As New CLSNote
+        note.AggiungiNota(prova & "A", "uno")
+        note.AggiungiNota(prova & "B", "due")
+        Dim menunote As New MenuNote
+        Tastiera.Apri(Application.OpenForms.OfType(Of garvato.WGMenu)().Last(), "Consulta note")
+        Dim lista = Application.OpenForms.OfType(Of garvato.WGMenuLista)().Last()
+        Tastiera.Sposta(lista, Tastiera.Voci(lista).IndexOf(prova & "A"))
+        Tastiera.PremiAlt(lista)
+        Assert.Contains("Elimina nota", Tastiera.Voci(lista))
+        Tastiera.Sposta(lista, 2)
+        Tastiera.DopoFinestra(Of garvato.TalteLor)("key Return")
+        Tastiera.Premi(lista, Keys.Enter)
+        Dim voci = Tastiera.Voci(lista)
+        Assert.DoesNotContain(prova & "A", voci)
+        Assert.Single(voci, prova & "B")
+        Assert.Equal(voci.Count, voci.Distinct().Count())
+        note.EliminaNota(note.RecuperaElencoNote().Single(Function(n) n.Titolo = prova & "B").Id)
+        lista.Close()
+        Application.OpenForms.OfType(Of garvato.WGMenu)().Last().Close()
+    End Sub
+
+    ''' <summary>
+    ''' An appointment of today whose warning time has come is announced by the check that runs
+    ''' every 20 seconds.
+    ''' </summary>
+    <Fact>
+    Public Sub PreavvisoAnnunciaLAppuntamentoDiOggi()
+        Dim agenda = CLSAgenda.GetInstance()
+        Dim minuti = CInt((Date.Today.AddHours(23).AddMinutes(59) - Date.Now).TotalMinutes) + 1
+        agenda.AggiungiAppuntamento("Visita", prova, "23:59", "23:59", "", minuti, CLSAgenda.Frequenza.Nessuna, Date.Today.ToString("dd/MM/yyyy"))
+        Dim uscita As New IO.StringWriter
+        Dim console = System.Console.Out
+        System.Console.SetOut(uscita)
+        ' The checks run for as long as the program does; started outside the test's context, the
+        ' test runner does not wait for them to end.
+        Dim contesto = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+        Dim preavvisi As New PreavvisoManager
+        Threading.SynchronizationContext.SetSynchronizationContext(contesto)
+        Try
+            Assert.True(Threading.SpinWait.SpinUntil(Function() uscita.ToString().Contains("è in scadenza l'appuntamento " & prova), 30000))
+        Finally
+            System.Console.SetOut(console)
+            agenda.EliminaAppuntamento(agenda.OttieniAppuntamenti().Single(Function(a) a.Nome = prova).Id)
+            For Each avviso In Application.OpenForms.OfType(Of garvato.TalteLor)().ToList()
+                avviso.Invoke(New MethodInvoker(AddressOf avviso.Close))
+            Next
+        End Try
+    End Sub
 End Class

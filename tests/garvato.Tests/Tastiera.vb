@@ -20,6 +20,18 @@ Friend Module Tastiera
         Application.DoEvents()
     End Sub
 
+    ''' <summary>
+    ''' Holds the real Alt key down on the X display while the key passes through pre-processing,
+    ''' as the options menus read Alt from the live keyboard state.
+    ''' </summary>
+    Public Sub PremiAlt(finestra As Form)
+        Xdotool("keydown alt")
+        Attendi(Function() Control.ModifierKeys.HasFlag(Keys.Alt))
+        Premi(finestra, Keys.Menu)
+        Xdotool("keyup alt")
+        Attendi(Function() Not Control.ModifierKeys.HasFlag(Keys.Alt))
+    End Sub
+
     Public Sub Sposta(finestra As Form, indice As Integer)
         CType(Attivo(finestra), ListBox).SelectedIndex = indice
     End Sub
