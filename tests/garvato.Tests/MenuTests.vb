@@ -29,4 +29,41 @@ Public Class MenuTests
         Assert.Equal({"id2", "esc"}, ricevuti)
         lista.abbandona()
     End Sub
+
+    ''' <summary>
+    ''' The file dialog lists folders and the allowed files only; Esc walks back to the folder it
+    ''' came from, with the cursor on the folder that was opened, and then closes.
+    ''' </summary>
+    <Fact>
+    Public Sub WGFileDialogFiltraETornaIndietro()
+        Dim cartella = IO.Path.Combine(IO.Path.GetTempPath(), "dialogo-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(cartella, "dentro"))
+        For Each nome In {"a.mp3", "b.txt", IO.Path.Combine("dentro", "c.mp3")}
+            IO.File.WriteAllText(IO.Path.Combine(cartella, nome), "")
+        Next
+        Dim dialogo As New WGFileDialog
+        dialogo.AggiungiEstensione(".mp3")
+        Dim scelti As New List(Of String)
+        AddHandler dialogo.selezioneterminata, Sub(elementi) scelti.AddRange(elementi)
+        Dim voci As New List(Of String)
+        Dim lista As WGMenuLista = Nothing
+        Tastiera.Poi(Sub()
+                         lista = Application.OpenForms.OfType(Of WGMenuLista)().Last()
+                         voci.AddRange(Tastiera.Voci(lista))
+                         Tastiera.Poi(Sub()
+                                          Tastiera.Apri(Application.OpenForms.OfType(Of WGMenuId)().Last(), "Vai alla cartella " & IO.Path.Combine(cartella, "dentro"))
+                                          voci.AddRange(Tastiera.Voci(lista))
+                                          Tastiera.Apri(lista, "c.mp3")
+                                          Tastiera.Premi(lista, Keys.Escape)
+                                          voci.Add(CType(lista.ActiveControl, ListBox).SelectedItem.ToString())
+                                          Tastiera.Premi(lista, Keys.Escape)
+                                      End Sub)
+                         Tastiera.Apri(lista, "dentro")
+                     End Sub)
+        dialogo.Avvia(cartella)
+        Assert.Equal({"dentro", "a.mp3", "c.mp3", "dentro"}, voci)
+        Assert.Equal({IO.Path.Combine(cartella, "dentro", "c.mp3")}, scelti)
+        Assert.False(lista.Visible)
+        IO.Directory.Delete(cartella, True)
+    End Sub
 End Class

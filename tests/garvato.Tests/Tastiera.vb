@@ -32,6 +32,19 @@ Friend Module Tastiera
         Attendi(Function() Not Control.ModifierKeys.HasFlag(Keys.Alt))
     End Sub
 
+    ''' <summary>
+    ''' Runs azione once on the forms' thread after a short wait, from inside whatever window loop
+    ''' is running then, so a step can open a modal window after it has scheduled the next one.
+    ''' </summary>
+    Public Sub Poi(azione As Action)
+        Dim attesa As New Timer With {.Interval = 300}
+        AddHandler attesa.Tick, Sub()
+                                    attesa.Dispose()
+                                    azione()
+                                End Sub
+        attesa.Start()
+    End Sub
+
     Public Sub Sposta(finestra As Form, indice As Integer)
         CType(Attivo(finestra), ListBox).SelectedIndex = indice
     End Sub
