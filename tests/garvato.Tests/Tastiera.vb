@@ -33,14 +33,17 @@ Friend Module Tastiera
     End Sub
 
     ''' <summary>
-    ''' Runs azione once on the forms' thread after a short wait, from inside whatever window loop
-    ''' is running then, so a step can open a modal window after it has scheduled the next one.
+    ''' Runs the steps one by one on the forms' thread, each a short wait after the one before, from
+    ''' inside whatever window loop is running then: a step may open a modal window, and the next
+    ''' step acts in it.
     ''' </summary>
-    Public Sub Poi(azione As Action)
+    Public Sub Passi(ParamArray passi As Action())
+        If passi.Length = 0 Then Return
         Dim attesa As New Timer With {.Interval = 300}
         AddHandler attesa.Tick, Sub()
                                     attesa.Dispose()
-                                    azione()
+                                    Tastiera.Passi(passi.Skip(1).ToArray())
+                                    passi(0)()
                                 End Sub
         attesa.Start()
     End Sub
