@@ -72,7 +72,9 @@ Public Class DatiPersonaliTests
         Dim console = System.Console.Out
         System.Console.SetOut(uscita)
         ' The checks run for as long as the program does; started outside the test's context, the
-        ' test runner does not wait for them to end.
+        ' test runner does not wait for them to end. The message opens on a thread-pool thread,
+        ' which must not keep a forms context that later work on that thread would post to.
+        WindowsFormsSynchronizationContext.AutoInstall = False
         Dim contesto = Threading.SynchronizationContext.Current
         Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
         Dim preavvisi As New PreavvisoManager
@@ -85,6 +87,7 @@ Public Class DatiPersonaliTests
             For Each avviso In Application.OpenForms.OfType(Of garvato.TalteLor)().ToList()
                 avviso.Invoke(New MethodInvoker(AddressOf avviso.Close))
             Next
+            WindowsFormsSynchronizationContext.AutoInstall = True
         End Try
     End Sub
 End Class

@@ -33,19 +33,30 @@ Friend Module Tastiera
     End Sub
 
     ''' <summary>
-    ''' Runs the steps one by one on the forms' thread, each a short wait after the one before, from
-    ''' inside whatever window loop is running then: a step may open a modal window, and the next
-    ''' step acts in it.
+    ''' Runs the steps one by one on the forms' thread, from inside whatever window loop is running
+    ''' then: a step may open a modal window, and the next step acts in it. A step starts once the
+    ''' one before has ended or has opened a new modal window.
     ''' </summary>
     Public Sub Passi(ParamArray passi As Action())
-        If passi.Length = 0 Then Return
-        Dim attesa As New Timer With {.Interval = 300}
-        AddHandler attesa.Tick, Sub()
-                                    attesa.Dispose()
-                                    Tastiera.Passi(passi.Skip(1).ToArray())
-                                    passi(0)()
-                                End Sub
-        attesa.Start()
+        Dim inCorso = False
+        Dim modali As New List(Of Form)
+        Dim aperte = Function() Application.OpenForms.Cast(Of Form)().Where(Function(finestra) finestra.Visible AndAlso finestra.Modal).ToList()
+        Dim prepara As Action(Of Integer) = Nothing
+        prepara = Sub(indice)
+                      If indice = passi.Length Then Return
+                      Dim attesa As New Timer With {.Interval = 300}
+                      AddHandler attesa.Tick, Sub()
+                                                  If inCorso AndAlso aperte().All(Function(finestra) modali.Contains(finestra)) Then Return
+                                                  attesa.Dispose()
+                                                  prepara(indice + 1)
+                                                  modali = aperte()
+                                                  inCorso = True
+                                                  passi(indice)()
+                                                  inCorso = False
+                                              End Sub
+                      attesa.Start()
+                  End Sub
+        prepara(0)
     End Sub
 
     Public Sub Sposta(finestra As Form, indice As Integer)

@@ -1,0 +1,53 @@
+Imports System.IO
+Imports garvato
+
+Public Class MediaPlayerTests
+    ''' <summary>
+    ''' The media chosen in the dialog go to the player; closing the player opens the dialog again
+    ''' at the folder it was in.
+    ''' </summary>
+    <Fact>
+    Public Sub IlFileSceltoVaAlPlayerEChiudendoloSiTornaAllaCartella()
+        Dim nome = "media-" & Guid.NewGuid().ToString("N")
+        Dim cartella = Path.Combine("/tmp", nome)
+        Directory.CreateDirectory(cartella)
+        For Each file In {"a.mp3", "b.txt"}
+            IO.File.WriteAllText(Path.Combine(cartella, file), "")
+        Next
+        Dim lista As WGMenuLista = Nothing
+        Dim inviati As List(Of String) = Nothing
+        Dim riaperta As List(Of String) = Nothing
+        Dim menu = Function() Application.OpenForms.OfType(Of WGMenuId)().Last()
+        Tastiera.Passi(Sub()
+                           lista = Application.OpenForms.OfType(Of WGMenuLista)().Last()
+                           Tastiera.Apri(lista, "/")
+                       End Sub,
+                       Sub()
+                           Tastiera.Apri(menu(), "Vai alla cartella /")
+                           Tastiera.Apri(lista, "tmp")
+                       End Sub,
+                       Sub()
+                           Tastiera.Apri(menu(), "Vai alla cartella /tmp")
+                           Tastiera.Apri(lista, nome)
+                       End Sub,
+                       Sub()
+                           Tastiera.Apri(menu(), "Vai alla cartella " & cartella)
+                           Tastiera.Apri(lista, "a.mp3")
+                       End Sub,
+                       Sub()
+                           Dim player = Application.OpenForms.OfType(Of WGMediaPlayer.WGPlayerForm)().Last()
+                           inviati = Tastiera.Voci(player)
+                           player.Close()
+                       End Sub,
+                       Sub()
+                           Dim nuova = Application.OpenForms.OfType(Of WGMenuLista)().Last(Function(f) f.Visible)
+                           riaperta = Tastiera.Voci(nuova)
+                           Tastiera.Premi(nuova, Keys.Escape)
+                       End Sub,
+                       Sub() lista.Close())
+        Dim lettore As New MediaPlayer
+        Assert.Equal({Path.Combine(cartella, "a.mp3")}, inviati)
+        Assert.Equal({"a.mp3"}, riaperta)
+        Directory.Delete(cartella, True)
+    End Sub
+End Class
