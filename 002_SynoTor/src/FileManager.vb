@@ -330,6 +330,7 @@ Friend Class FileManager
                 sceltadrive()
                 lista.SelezionaElemento(0)
                 lista.opzionipulisci()
+                currentDirectory = Nothing
             Else
                 lista.ImpostaTitolo("Cartella: " & Path.GetFileName(currentDirectory))
                 CaricaDirectory(currentDirectory)
@@ -346,7 +347,8 @@ Friend Class FileManager
         If ecartella.HasValue Then
             If ecartella.Value Then
                 ' Options and the "sceltadisco" entry are set up only while currentDirectory is
-                ' still unset, which holds until the first folder is opened.
+                ' unset, as it is before the first folder is opened and after going back to the
+                ' drive list.
                 If currentDirectory Is Nothing OrElse currentDirectory = "" Then
                     lista.pulisci()
                     lista.opzionipulisci()
