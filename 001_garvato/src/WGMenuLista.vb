@@ -167,6 +167,9 @@ Public Class WGMenuLista
         If Me.InvokeRequired Then
             Me.Invoke(New MethodInvoker(AddressOf abbandona))
         Else
+            ' Mono ignores Close on a dialog while another dialog is active; a DialogResult ends
+            ' its loop there as it does on Windows.
+            If Me.Modal Then Me.DialogResult = DialogResult.Cancel
             Me.Close()
         End If
     End Sub

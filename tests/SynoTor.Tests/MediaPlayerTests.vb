@@ -44,10 +44,29 @@ Public Class MediaPlayerTests
                            riaperta = Tastiera.Voci(nuova)
                            Tastiera.Premi(nuova, Keys.Escape)
                        End Sub,
-                       Sub() lista.Close())
+                       Sub() ChiudiSeRimasta(lista))
         Dim lettore As New MediaPlayer
         Assert.Equal({Path.Combine(cartella, "a.mp3")}, inviati)
         Assert.Equal({"a.mp3"}, riaperta)
+        Assert.False(rimasta)
         Directory.Delete(cartella, True)
+    End Sub
+
+    Private rimasta As Boolean
+
+    ''' <summary>
+    ''' The first dialog, closed by the player's end while the player was above it, must have
+    ''' gone once the reopened one is left; if it is still open after a while, it is closed here
+    ''' and marked as left over.
+    ''' </summary>
+    Private Sub ChiudiSeRimasta(lista As WGMenuLista)
+        Dim attesa As New Timer With {.Interval = 5000}
+        AddHandler attesa.Tick, Sub()
+                                    attesa.Dispose()
+                                    If lista.IsDisposed OrElse Not lista.Visible Then Return
+                                    rimasta = True
+                                    lista.Close()
+                                End Sub
+        attesa.Start()
     End Sub
 End Class
