@@ -167,10 +167,11 @@ Public Class WGMenuLista
         If Me.InvokeRequired Then
             Me.Invoke(New MethodInvoker(AddressOf abbandona))
         Else
-            ' Mono ignores Close on a dialog while another dialog is active; a DialogResult ends
-            ' its loop there as it does on Windows.
+            ' Mono ignores Close on a window while another dialog is active: a dialog then ends
+            ' through its DialogResult, as on Windows, and any other list is disposed.
             If Me.Modal Then Me.DialogResult = DialogResult.Cancel
             Me.Close()
+            If Not Me.Modal AndAlso Not Me.IsDisposed Then Me.Dispose()
         End If
     End Sub
 

@@ -27,7 +27,15 @@ Public Class MenuTests
         Tastiera.Premi(lista, Keys.Enter)
         Tastiera.Premi(lista, Keys.Escape)
         Assert.Equal({"id2", "esc"}, ricevuti)
-        lista.abbandona()
+        ' Left while a dialog is active above it, the list still closes.
+        Dim messaggio As New TalteLor(False)
+        messaggio.Messaggio("sopra")
+        Tastiera.Passi(Sub()
+                           lista.abbandona()
+                           messaggio.Close()
+                       End Sub)
+        messaggio.ShowDialog()
+        Assert.True(lista.IsDisposed)
     End Sub
 
     ''' <summary>
