@@ -397,7 +397,9 @@ Public Class WGCampo
             Dim startIndex As Integer = campo.SelectionStart
             ' The search starts at the caret and matches whole words only. A match becomes the
             ' selection. When nothing is found, the selection stays as it was.
-            campo.Find(parola, startIndex, RichTextBoxFinds.WholeWord)
+            Dim trovata As Integer = campo.Find(parola, startIndex, RichTextBoxFinds.WholeWord)
+            ' Mono's Find gives the place without selecting it, as Windows does.
+            If trovata >= 0 Then campo.Select(trovata, parola.Length)
         End If
     End Sub
     Private Function CercaTesto(parola As String) As Boolean

@@ -2,11 +2,14 @@
 ''' The keyboard hook: real key presses on the X display reach WGCampo and Campi.
 ''' </summary>
 Public Class TastieraTests
+    ''' <summary>
+    ''' Left Alt opens the field's options; Ricerca asks the word and selects it in the text.
+    ''' </summary>
     <Fact>
-    Public Sub AltSinistroApreLeOpzioniDelCampo()
+    Public Sub AltSinistroApreLeOpzioniERicercaSelezionaLaParola()
         Dim campo As New WGCampo
         campo.aggiungiopzione("Salva", Sub() Return)
-        campo.init("Editor", "testo", True)
+        campo.init("Editor", "uno due tre", True)
         campo.avvia()
         Tastiera.Xdotool("key alt")
         Dim opzioni As ListBox = Nothing
@@ -16,6 +19,15 @@ Public Class TastieraTests
                             End Function))
         Assert.Equal({"Salva", "Taglia", "Copia", "Incolla", "Seleziona riga corrente", "Seleziona tutto", "Ricerca", "Chiudi campo"},
                      opzioni.Items.Cast(Of String)())
+        opzioni.SelectedIndex = opzioni.Items.IndexOf("Ricerca")
+        Tastiera.Passi(Sub()
+                           Dim parola = Application.OpenForms.OfType(Of Campi)().Last()
+                           parola.Controls.OfType(Of TextBox)().Single().Text = "tre"
+                           Tastiera.Premi(parola, Keys.Enter)
+                       End Sub)
+        Tastiera.Premi(campo, Keys.Enter)
+        Dim testo = campo.Controls.OfType(Of RichTextBox)().Single()
+        Assert.True(Attendi(Function() testo.SelectedText = "tre"))
         campo.chiudi()
     End Sub
 
