@@ -5,6 +5,7 @@
  * the thread that installed it: the key is handed over with Control.BeginInvoke on a control made
  * on that thread, through Mono's embedding API, which also lets ShowWindow maximize a form. */
 #include <dlfcn.h>
+#include <poll.h>
 #include <pthread.h>
 #include <stdint.h>
 #include <stdlib.h>
@@ -35,6 +36,7 @@ static void *(*m_domain_get)(void), *(*m_thread_attach)(void *), *(*m_image_load
 static int (*m_domain_set)(void *, int);
 static void *(*m_root_domain)(void);
 static void *(*m_enter_safe)(void *), (*m_exit_safe)(void *, void *);
+static int (*m_shutting_down)(void);
 static void *(*m_class)(void *, const char *, const char *), *(*m_method)(void *, const char *, int);
 static void *(*m_invoke)(void *, void *, void **, void **), *(*m_object_new)(void *, void *);
 static void (*m_object_init)(void *);
@@ -67,6 +69,7 @@ static int mono_api(void)
     if (!MONO(m_domain_get, "mono_domain_get") || !MONO(m_domain_set, "mono_domain_set") ||
         !MONO(m_root_domain, "mono_get_root_domain") ||
         !MONO(m_thread_attach, "mono_thread_attach") ||
+        !MONO(m_shutting_down, "mono_runtime_is_shutting_down") ||
         !MONO(m_enter_safe, "mono_threads_enter_gc_safe_region_unbalanced") ||
         !MONO(m_exit_safe, "mono_threads_exit_gc_safe_region_unbalanced") ||
         !MONO(m_image_loaded, "mono_image_loaded") || !MONO(m_class, "mono_class_from_name") ||
@@ -195,7 +198,7 @@ static void set_ready(void)
 static void *reader(void *arg)
 {
     (void)arg;
-    /* Attached to Mono for good, as a background thread that does not keep the program alive, and
+    /* Attached to Mono until the program ends, as a background thread, and
      * marked safe for the collector while it waits on X. */
     void *stack, *cookie = NULL;
     if (m_thread_attach) {
@@ -223,6 +226,16 @@ static void *reader(void *arg)
     set_ready();
     for (;;) {
         XEvent e;
+        /* Waits on X a little at a time, and ends when the program does: Mono waits at exit for
+         * every thread attached to it. */
+        while (!XPending(dpy)) {
+            struct pollfd fd = { ConnectionNumber(dpy), POLLIN, 0 };
+            poll(&fd, 1, 200);
+            if (m_thread_attach && m_shutting_down()) {
+                m_exit_safe(cookie, &stack);
+                return NULL;
+            }
+        }
         XNextEvent(dpy, &e);
         if (e.xcookie.type != GenericEvent || e.xcookie.extension != opcode || !XGetEventData(dpy, &e.xcookie))
             continue;
