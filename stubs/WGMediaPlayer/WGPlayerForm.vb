@@ -1,7 +1,5 @@
 ' Stand-in for WGMediaPlayer.dll, the maker's media player, not the player itself: a form that lists
 ' the queued media and plays nothing. Esc closes it; closing raises chiudiplayer and chiusura.
-Imports System.Linq
-Imports System.Windows.Forms
 
 Namespace WGMediaPlayer
 

@@ -201,7 +201,7 @@ static void *reader(void *arg)
     /* Attached to Mono until the program ends, as a background thread, and
      * marked safe for the collector while it waits on X. */
     void *stack, *cookie = NULL;
-    if (m_thread_attach) {
+    if (control_class) {
         m_thread_attach(m_root_domain());
         void *thread_class = m_class(m_corlib(), "System.Threading", "Thread"), *yes_arg[1];
         char yes = 1;
@@ -231,7 +231,7 @@ static void *reader(void *arg)
         while (!XPending(dpy)) {
             struct pollfd fd = { ConnectionNumber(dpy), POLLIN, 0 };
             poll(&fd, 1, 200);
-            if (m_thread_attach && m_shutting_down()) {
+            if (control_class && m_shutting_down()) {
                 m_exit_safe(cookie, &stack);
                 return NULL;
             }
