@@ -55,7 +55,7 @@ Public Class WGMenu
                 menuvoci.FocusVoci()
                 menuvoci.Menuvoci.Focus()
             Catch ex As Exception
-                If Debugger.IsAttached Then Throw
+                If Debugger.IsAttached OrElse TypeOf ex Is ObjectDisposedException Then Throw
                 WriteLog.ScriviLog(ex.Message & ex.StackTrace)
                 Dim messaggio As New TalteLor(False)
                 messaggio.Messaggio("Si è verificato un errore: " & ex.Message)
