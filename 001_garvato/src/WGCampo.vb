@@ -486,7 +486,7 @@ Public Class WGCampo
                     testo = testo.Replace(" ", "")
                     Dim riga As Boolean = TestoSingolaRiga(testo)
                     Dim numeri As Boolean = ContieneSoloNumeri(testo)
-                    If multiriga Then
+                    If multiriga = False AndAlso solonumeri = False Then
                         If riga = False Then
                             Dim mes As New TalteLor(False)
                             mes.Messaggio("Questo campo accetta solo una riga di testo.")
@@ -506,7 +506,7 @@ Public Class WGCampo
                     End If
                     ' Used only when neither mode applies. In the other cases the checks above
                     ' decide whether to paste.
-                    If multiriga = False AndAlso solonumeri = False Then
+                    If multiriga AndAlso solonumeri = False Then
                         campo.Paste()
                     End If
                 End If

@@ -3,10 +3,11 @@
 ''' </summary>
 Public Class TastieraTests
     ''' <summary>
-    ''' Left Alt opens the field's options; Ricerca asks the word and selects it in the text.
+    ''' Left Alt opens the field's options; Ricerca asks the word and selects it in the text; a
+    ''' multi-line field pastes text of several lines.
     ''' </summary>
     <Fact>
-    Public Sub AltSinistroApreLeOpzioniERicercaSelezionaLaParola()
+    Public Sub AltSinistroApreLeOpzioniRicercaSelezionaLaParolaEIncollaPiuRighe()
         Dim campo As New WGCampo
         campo.aggiungiopzione("Salva", Sub() Return)
         campo.init("Editor", "uno due tre", True)
@@ -28,6 +29,18 @@ Public Class TastieraTests
         Tastiera.Premi(campo, Keys.Enter)
         Dim testo = campo.Controls.OfType(Of RichTextBox)().Single()
         Assert.True(Attendi(Function() testo.SelectedText = "tre"))
+
+        ' Ctrl+V pastes text of several lines once; a refusal message would be closed here.
+        Clipboard.SetText("a" & vbLf & "b")
+        testo.Text = ""
+        Dim chiusi = False
+        Tastiera.Passi(Sub()
+                           Application.OpenForms.OfType(Of TalteLor)().ToList().ForEach(Sub(messaggio) messaggio.Close())
+                           chiusi = True
+                       End Sub)
+        Tastiera.Premi(campo, Keys.Control Or Keys.V)
+        Assert.True(Attendi(Function() chiusi))
+        Assert.Equal("a" & vbLf & "b", testo.Text)
         campo.chiudi()
     End Sub
 
