@@ -372,7 +372,7 @@ Friend Class FileManager
                 CaricaDirectory(currentDirectory)
             Else
                 Select Case Path.GetExtension(selectedPath)
-                    Case ".mp3", ".wave", ".mp4", ".mkv"
+                    Case ".mp3", ".wav", ".mp4", ".mkv"
                         Dim player As New WGMediaPlayer.WGPlayerForm
                         AddHandler player.chiudiplayer, AddressOf playerchiuso
                         ' Remembers the folder that was shown, so playerchiuso reloads it when the

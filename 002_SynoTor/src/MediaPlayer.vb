@@ -13,7 +13,7 @@ Friend Class MediaPlayer
         seleziona.AggiungiEstensione(".wav")
         seleziona.AggiungiEstensione(".mp4")
         seleziona.AggiungiEstensione(".mkv")
-        seleziona.AggiungiEstensione(".vma")
+        seleziona.AggiungiEstensione(".wma")
         seleziona.AggiungiEstensione(".avi")
         seleziona.MultiselezioneConsentita = True
         AddHandler seleziona.selezioneterminata, AddressOf riproduciselezione
@@ -29,7 +29,7 @@ Friend Class MediaPlayer
         For Each item In e
             If System.IO.Directory.Exists(item) = True Then
                 For Each filtro In ext
-                    Dim filelist As String() = System.IO.Directory.GetFiles(item, filtro)
+                    Dim filelist As String() = System.IO.Directory.GetFiles(item, "*" & filtro)
                     For Each file In filelist
                         media.CaricaElemento(file, ElementType.Path)
                     Next
@@ -60,7 +60,7 @@ Friend Class MediaPlayer
         seleziona.AggiungiEstensione(".wav")
         seleziona.AggiungiEstensione(".mp4")
         seleziona.AggiungiEstensione(".mkv")
-        seleziona.AggiungiEstensione(".vma")
+        seleziona.AggiungiEstensione(".wma")
         seleziona.AggiungiEstensione(".avi")
         seleziona.MultiselezioneConsentita = True
         AddHandler seleziona.selezioneterminata, AddressOf riproduciselezione

@@ -3,15 +3,15 @@ Imports garvato
 
 Public Class MediaPlayerTests
     ''' <summary>
-    ''' The media chosen in the dialog go to the player; closing the player opens the dialog again
-    ''' at the folder it was in.
+    ''' The media chosen in the dialog, a folder's and a file, go to the player; closing the player
+    ''' opens the dialog again at the folder it was in.
     ''' </summary>
     <Fact>
-    Public Sub IlFileSceltoVaAlPlayerEChiudendoloSiTornaAllaCartella()
+    Public Sub IMediaSceltiVannoAlPlayerEChiudendoloSiTornaAllaCartella()
         Dim nome = "media-" & Guid.NewGuid().ToString("N")
         Dim cartella = Path.Combine("/tmp", nome)
-        Directory.CreateDirectory(cartella)
-        For Each file In {"a.mp3", "b.txt"}
+        Directory.CreateDirectory(Path.Combine(cartella, "sotto"))
+        For Each file In {"a.mp3", "b.txt", "d.wma", Path.Combine("sotto", "c.mp3")}
             IO.File.WriteAllText(Path.Combine(cartella, file), "")
         Next
         Dim lista As WGMenuLista = Nothing
@@ -32,6 +32,9 @@ Public Class MediaPlayerTests
                        End Sub,
                        Sub()
                            Tastiera.Apri(menu(), "Vai alla cartella " & cartella)
+                           Tastiera.Sposta(lista, Tastiera.Voci(lista).IndexOf("sotto"))
+                           Tastiera.PremiAlt(lista)
+                           Tastiera.Apri(lista, "Seleziona voce corrente")
                            Tastiera.Apri(lista, "a.mp3")
                        End Sub,
                        Sub()
@@ -46,8 +49,8 @@ Public Class MediaPlayerTests
                        End Sub,
                        Sub() ChiudiSeRimasta(lista))
         Dim lettore As New MediaPlayer
-        Assert.Equal({Path.Combine(cartella, "a.mp3")}, inviati)
-        Assert.Equal({"a.mp3"}, riaperta)
+        Assert.Equal({Path.Combine(cartella, "sotto", "c.mp3"), Path.Combine(cartella, "a.mp3")}, inviati)
+        Assert.Equal({"sotto", "a.mp3", "d.wma"}, riaperta)
         Assert.False(rimasta)
         Directory.Delete(cartella, True)
     End Sub
