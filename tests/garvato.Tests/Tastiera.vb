@@ -83,8 +83,8 @@ Friend Module Tastiera
     End Sub
 
     ''' <summary>
-    ''' From a worker thread, once a form of type T is shown, presses each key sequence on the X
-    ''' display, while the test's thread runs the forms.
+    ''' From a worker thread, once a form of type T is shown and has the focus, presses each key
+    ''' sequence on the X display, while the test's thread runs the forms.
     ''' </summary>
     Public Sub DopoFinestra(Of T As Form)(ParamArray tasti As String())
         Dim lavoro As New Threading.Thread(Sub()
@@ -102,7 +102,7 @@ Friend Module Tastiera
 
     Private Function Mostrata(Of T As Form)() As Boolean
         Try
-            Return Application.OpenForms.OfType(Of T)().Any(Function(finestra) finestra.Visible)
+            Return Application.OpenForms.OfType(Of T)().Any(Function(finestra) finestra.Visible AndAlso finestra.ContainsFocus)
         Catch ex As InvalidOperationException
             Return False
         End Try
