@@ -33,6 +33,7 @@ Friend Class editor
         campo.aggiungiopzione("Salva con nome", (Sub() salvanome()))
         AddHandler campo.chiusura, AddressOf chiuditesto
         campo.init("Editor", testovisualizzato, True, False, False) 'Iniziamo il campo di testo
+        If testo = "" Then testosalvato = campo.ottienitesto()
         campo.avvia()
     End Sub
 

@@ -4,14 +4,16 @@ Imports garvato
 Public Class EditorTests
     ''' <summary>
     ''' Esc with unsaved text asks the question: Annulla keeps the editor open, si saves through
-    ''' the folder dialog and the name field, then closes the editor.
+    ''' the folder dialog and the name field, then closes the editor. The saved file, opened again
+    ''' and left unchanged, closes without the question.
     ''' </summary>
     <Fact>
-    Public Sub EscConModificheChiedeESalvaNellaCartellaScelta()
+    Public Sub EscConModificheChiedeESalvaNellaCartellaSceltaESenzaModificheChiude()
         Dim nome = "prova-" & Guid.NewGuid().ToString("N")
         Dim scrittura As New editor
         scrittura.avvia()
         Dim campo = Application.OpenForms.OfType(Of WGCampo)().Last()
+        Assert.True(Attendi(Function() campo.ContainsFocus))
         Tastiera.Xdotool("type ciao")
         Assert.True(Attendi(Function() campo.ottienitesto() = "ciao"))
 
@@ -32,6 +34,7 @@ Public Class EditorTests
                        Sub() Tastiera.Apri(Application.OpenForms.OfType(Of WGMenuId)().Last(), "Seleziona la cartella/tmp"),
                        Sub()
                            Tastiera.DopoFinestra(Of TalteLor)("key Return")
+                           Attendi(Function() Application.OpenForms.OfType(Of Campi)().Last().ContainsFocus)
                            Tastiera.Xdotool("type " & nome)
                            Tastiera.Xdotool("key Return")
                        End Sub)
@@ -40,6 +43,19 @@ Public Class EditorTests
         Assert.True(Attendi(Function() File.Exists(salvato)))
         Assert.Equal("ciao", File.ReadAllText(salvato))
         Assert.True(Attendi(Function() campo.IsDisposed OrElse Not campo.Visible))
+
+        Dim domandata As Boolean? = Nothing
+        Dim lettura As New editor
+        lettura.avvia(salvato)
+        Dim riaperto = Application.OpenForms.OfType(Of WGCampo)().Last()
+        Tastiera.Passi(Sub()
+                           domandata = Application.OpenForms.OfType(Of WGMenuId)().Any(Function(menu) menu.Visible)
+                           If domandata Then Rispondi(1)
+                       End Sub)
+        Tastiera.Premi(riaperto, Keys.Escape)
+        Assert.True(Attendi(Function() domandata.HasValue))
+        Assert.False(domandata.Value)
+        Assert.True(Attendi(Function() riaperto.IsDisposed OrElse Not riaperto.Visible))
         File.Delete(salvato)
     End Sub
 
