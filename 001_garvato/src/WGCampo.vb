@@ -398,7 +398,7 @@ Public Class WGCampo
             ' The search starts at the caret and matches whole words only. A match becomes the
             ' selection. When nothing is found, the selection stays as it was.
             Dim trovata As Integer = campo.Find(parola, startIndex, RichTextBoxFinds.WholeWord)
-            ' Mono's Find gives the place without selecting it, as Windows does.
+            ' Mono's Find gives the place but, unlike Windows, does not select it.
             If trovata >= 0 Then campo.Select(trovata, parola.Length)
         End If
     End Sub

@@ -13,8 +13,7 @@ Public Class EditorTests
         Dim scrittura As New editor
         scrittura.avvia()
         Dim campo = Application.OpenForms.OfType(Of WGCampo)().Last()
-        Assert.True(Attendi(Function() campo.ContainsFocus))
-        Tastiera.Xdotool("type ciao")
+        Tastiera.DopoFinestra(Of WGCampo)("type ciao")
         Assert.True(Attendi(Function() campo.ottienitesto() = "ciao"))
 
         Tastiera.Passi(Sub() Rispondi(2))
@@ -34,9 +33,7 @@ Public Class EditorTests
                        Sub() Tastiera.Apri(Application.OpenForms.OfType(Of WGMenuId)().Last(), "Seleziona la cartella/tmp"),
                        Sub()
                            Tastiera.DopoFinestra(Of TalteLor)("key Return")
-                           Attendi(Function() Application.OpenForms.OfType(Of Campi)().Last().ContainsFocus)
-                           Tastiera.Xdotool("type " & nome)
-                           Tastiera.Xdotool("key Return")
+                           Tastiera.DopoFinestra(Of Campi)("type " & nome, "key Return")
                        End Sub)
         Tastiera.Premi(campo, Keys.Escape)
         Dim salvato = Path.Combine("/tmp", nome & ".txt")
