@@ -1,9 +1,10 @@
 /* Stand-in for user32.dll on Linux (libuser32.so), not the Windows library: only the functions the
  * program calls. Window long values are kept per window. The low-level keyboard hook
  * (WH_KEYBOARD_LL) is fed by a thread that reads XInput2 raw key events from $DISPLAY; as on
- * Windows, the newest hook is called, with Windows virtual-key codes and WM_KEYDOWN / WM_KEYUP, on
- * the thread that installed it: the key is handed over with Control.BeginInvoke on a control made
- * on that thread, through Mono's embedding API, which also lets ShowWindow maximize a form. */
+ * Windows, the newest hook is called, with Windows virtual-key codes and WM_KEYDOWN / WM_KEYUP
+ * (WM_SYSKEYDOWN / WM_SYSKEYUP for Alt itself), on the thread that installed it: the key is
+ * handed over with Control.BeginInvoke on a control made on that thread, through Mono's embedding
+ * API, which also lets ShowWindow maximize a form. */
 #include <dlfcn.h>
 #include <poll.h>
 #include <pthread.h>
@@ -47,18 +48,25 @@ static void *control_class, *form_class, *begin_invoke, *invoker, *to_delegate;
 
 #define MONO(f, name) (*(void **)&f = dlsym(RTLD_DEFAULT, name))
 
+/* The hook whose procedure runs now on this thread: CallNextHookEx goes on from it. */
+static __thread hook *calling;
+
 /* Runs on the hook's thread: each waiting key goes to the newest hook. */
 static void dispatch(void)
 {
     for (;;) {
         pthread_mutex_lock(&lock);
-        HOOKPROC proc = newest ? newest->proc : NULL;
+        hook *first = newest;
         if (!npending) { pthread_mutex_unlock(&lock); return; }
         intptr_t msg = pending[0].msg;
         KBDLLHOOKSTRUCT k = pending[0].k;
         memmove(pending, pending + 1, (size_t)--npending * sizeof pending[0]);
         pthread_mutex_unlock(&lock);
-        if (proc) proc(0, msg, &k);
+        if (first) {
+            calling = first;
+            first->proc(0, msg, &k);
+            calling = NULL;
+        }
     }
 }
 
@@ -242,7 +250,7 @@ static void *reader(void *arg)
         XIRawEvent *raw = e.xcookie.data;
         KeySym sym = XkbKeycodeToKeysym(dpy, (KeyCode)raw->detail, 0, 0);
         KBDLLHOOKSTRUCT k = { virtual_key(sym), (uint32_t)raw->detail, 0, (uint32_t)raw->time, 0 };
-        intptr_t msg = raw->evtype == XI_RawKeyPress ? 0x100 : 0x101;
+        intptr_t msg = (raw->evtype == XI_RawKeyPress ? 0x100 : 0x101) + (k.vkCode == 0xA4 || k.vkCode == 0xA5 ? 4 : 0);
         XFreeEventData(dpy, &e.xcookie);
         pthread_mutex_lock(&lock);
         hook to = newest && k.vkCode && npending < MAXKEYS ? *newest : (hook){0};
@@ -292,12 +300,19 @@ int UnhookWindowsHookEx(void *hhk)
     return found;
 }
 
+/* As on Windows, hhk is not used: the key goes on to the hook installed before the one being
+ * called, so a procedure installed twice is not called over and over. */
 intptr_t CallNextHookEx(void *hhk, int nCode, intptr_t wParam, void *lParam)
 {
-    HOOKPROC next = NULL;
+    (void)hhk;
+    hook *next = NULL, *self = calling;
     pthread_mutex_lock(&lock);
     for (hook *h = newest; h; h = h->prev)
-        if (h == hhk) { next = h->prev ? h->prev->proc : NULL; break; }
+        if (h == self) { next = h->prev; break; }
     pthread_mutex_unlock(&lock);
-    return next ? next(nCode, wParam, lParam) : 0;
+    if (!next) return 0;
+    calling = next;
+    intptr_t r = next->proc(nCode, wParam, lParam);
+    calling = self;
+    return r;
 }
