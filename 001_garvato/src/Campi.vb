@@ -48,8 +48,11 @@ Public Class Campi
 
     Private Const WH_KEYBOARD_LL As Integer = 13
     Private Const WM_KEYDOWN As Integer = 256
+    Private Const WM_SYSKEYDOWN As Integer = &H104
     Private Const VK_TAB As Integer = &H9
     Private Const VK_MENU As Integer = &H12
+    Private Const VK_LMENU As Integer = &HA4
+    Private Const VK_RMENU As Integer = &HA5
     Private Const GWL_STYLE As Integer = -16
     Private Const WS_SYSMENU As Integer = &H80000
     Private Const SW_MAXIMIZE As Integer = 3
@@ -65,7 +68,9 @@ Public Class Campi
     Protected Overrides Sub OnLoad(e As EventArgs)
         MyBase.OnLoad(e)
         ' Fields must be added before the form is shown, because the first one gets focus here and
-        ' is never revisited when more are added.
+        ' is never revisited when more are added. A form shown again loads again, and its earlier
+        ' hook is removed first, so only one is left for Dispose to remove.
+        UnhookWindowsHookEx(_hookID)
         _hookID = SetHook(_proc)
         RemoveSystemMenu()
         MaximizeWindow()
@@ -96,10 +101,11 @@ Public Class Campi
 
     ''' <summary>
     ''' Returning 1 stops Tab and Alt key-downs from reaching later hooks and the target window;
-    ''' every other message, and any call with a negative nCode, must go on to CallNextHookEx.
+    ''' every other message, and any call with a negative nCode, must go on to CallNextHookEx. A
+    ''' low-level hook gets Alt as a system key-down with the left or right Alt code.
     ''' </summary>
     Private Function HookCallback(ByVal nCode As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
-        If nCode >= 0 AndAlso wParam = CType(WM_KEYDOWN, IntPtr) Then
+        If nCode >= 0 AndAlso (wParam = CType(WM_KEYDOWN, IntPtr) OrElse wParam = CType(WM_SYSKEYDOWN, IntPtr)) Then
             ' The first 32-bit field of the structure behind lParam is the virtual-key code.
             Dim vkCode As Integer = Marshal.ReadInt32(lParam)
             ' Tab is swallowed, so it never moves focus; moving between fields is done with the
@@ -107,7 +113,7 @@ Public Class Campi
             If vkCode = VK_TAB Then
                 lettura.LeggiTesto(testoCorrente)
                 Return CType(1, IntPtr)
-            ElseIf vkCode = VK_MENU Then
+            ElseIf vkCode = VK_MENU OrElse vkCode = VK_LMENU OrElse vkCode = VK_RMENU Then
                 Dim errore As New TalteLor(False)
                 errore.Messaggio("Non sono presenti opzioni in questo contesto")
                 errore.ShowDialog()
@@ -138,7 +144,23 @@ Public Class Campi
                         SpostaAlProssimoTextBox()
                         Return True
                     Else
-                        ' Se siamo all'ultima TextBox, chiudiamo il form come se fossimo premuto "OK"
+                        ' Se siamo all'ultima TextBox, chiudiamo il form come se fossimo premuto "OK",
+                        ' once every required field is filled and the last field holds a valid date
+                        ' or time, as moving on from any other field checks.
+                        Dim errore As String = ""
+                        If Not TuttiObbligatoriRiempiti() Then
+                            errore = "non è stato inserito alcun valore, si prega di riempire il campo"
+                        ElseIf activeTextBox.Tag IsNot Nothing AndAlso activeTextBox.Tag.ToString() = "Data" AndAlso Not VerificaData(activeTextBox.Text) Then
+                            errore = "La data inserita non è valida. Si prega di inserire una data nel formato gg/MM/aaaa."
+                        ElseIf activeTextBox.Tag IsNot Nothing AndAlso activeTextBox.Tag.ToString() = "Orario" AndAlso Not VerificaOrario(activeTextBox.Text) Then
+                            errore = "L'orario inserito non è valido. Si prega di inserire un orario nel formato HH:mm."
+                        End If
+                        If errore <> "" Then
+                            Dim messaggio As New TalteLor(False)
+                            messaggio.Messaggio(errore)
+                            messaggio.Show()
+                            Return True
+                        End If
                         Me.Close()
                         Me.Visible = False
                         chiuso = True
@@ -276,7 +298,7 @@ Public Class Campi
     ''' </summary>
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         If chiuso Then
-            Me.Close()
+            MyBase.OnFormClosing(e)
             Exit Sub
         End If
         ' Annulla la chiusura solo se stai chiudendo il form tramite la 'X'

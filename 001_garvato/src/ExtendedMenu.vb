@@ -147,13 +147,16 @@ Friend Class MenuObject
                     Me.SelectedIndex = Me.Items.Count - 1
                 End If
             ElseIf e.KeyCode = Keys.Down Then
-                If Me.SelectedIndex = Me.Items.Count - 1 Then
+                ' An empty list has nothing to wrap to.
+                If Me.SelectedIndex = Me.Items.Count - 1 AndAlso Me.Items.Count > 0 Then
                     e.Handled = True
                     Me.SelectedIndex = 0
                 End If
 
             End If
-            If Char.IsLetter(ChrW(e.KeyCode)) Then
+            ' Only the letter keys search: the codes of function keys and keypad digits are those
+            ' of lowercase letters.
+            If e.KeyCode >= Keys.A AndAlso e.KeyCode <= Keys.Z Then
                 SelezionaVoceConLettera(ChrW(e.KeyCode))
             End If
         Catch ex As Exception
@@ -512,6 +515,8 @@ Friend Class nvda
     Private Shared Function nvdaController_setOnSsmlMarkReachedCallback(callback As OnSsmlMarkReached) As Integer
     End Function
 
+    ' The state at construction only: the calls below ask IsRunning each time, so NVDA started
+    ' after this object was made is used too.
     Private available As Boolean = False
     Public Sub New()
         Try
@@ -543,7 +548,7 @@ Friend Class nvda
     End Property
     Public Sub Braille(message As String)
         Try
-            If available Then
+            If IsRunning Then
                 Dim res As Integer = nvdaController_brailleMessage(message)
                 If res <> 0 Then
                     Throw New Win32Exception(res)
@@ -559,7 +564,7 @@ Friend Class nvda
 
     Public Sub CancelSpeech()
         Try
-            If available Then
+            If IsRunning Then
                 Dim res As Integer = nvdaController_cancelSpeech()
                 If res <> 0 Then
                     Throw New Win32Exception(res)
@@ -575,7 +580,7 @@ Friend Class nvda
 
     Public Sub Speak(text As String, Optional interrupt As Boolean = True)
         Try
-            If available Then
+            If IsRunning Then
                 If interrupt Then
                     CancelSpeech()
                 End If
@@ -595,7 +600,7 @@ Friend Class nvda
 
     Public Sub SpeakSsml(ssml As String)
         Try
-            If available Then
+            If IsRunning Then
                 Dim res As Integer = nvdaController_setOnSsmlMarkReachedCallback(Nothing)
                 If res <> 0 Then
                     Throw New Win32Exception(res)
@@ -619,7 +624,7 @@ Friend Class nvda
 
     Public Function GetProcessId() As UInteger
         Try
-            If available Then
+            If IsRunning Then
                 Dim processId As UInteger
                 Dim res As Integer = nvdaController_getProcessId(processId)
                 If res <> 0 Then

@@ -94,7 +94,8 @@ Public Class Logger
             Dim lines As String() = File.ReadAllLines(logFilePath)
 
             For Each line As String In lines
-                Dim parts As String() = line.Split(":"c)
+                ' The timestamp has colons of its own; the message follows the first ": ".
+                Dim parts As String() = line.Split(New String() {": "}, 2, StringSplitOptions.None)
 
                 If parts.Length > 1 AndAlso parts(1).Trim() = messaggio Then
                     Dim timestamp As DateTime = DateTime.Parse(parts(0).Trim())
@@ -119,7 +120,7 @@ Public Class Logger
         If File.Exists(precedentlog) Then
 
 
-            Dim previouslogdir = Path.Combine(logDirectory, "log precedenti", $"{Date.Now.Year}-W{CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(Date.Now, CalendarWeekRule.FirstDay, DayOfWeek.Monday)}")
+            Dim previouslogdir = Path.Combine(logDirectory, "log precedenti", $"{dataYesterday.Year}-W{CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(dataYesterday, CalendarWeekRule.FirstDay, DayOfWeek.Monday)}")
 
             ' Crea la directory della settimana se non esiste già
             If Not Directory.Exists(previouslogdir) Then

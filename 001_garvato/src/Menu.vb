@@ -91,9 +91,8 @@ Partial Class Menu
         End If
 
         ' Verifica dello stato della tastiera (ad esempio, SHIFT)
-        If My.Computer.Keyboard.ShiftKeyDown Then
-            ' This runs for every key pressed while Shift is held, after any Enter action or close
-            ' has already happened.
+        ' Only Shift with an arrow, the keys that would extend the selection, is refused.
+        If My.Computer.Keyboard.ShiftKeyDown AndAlso (keyData = (Keys.Shift Or Keys.Up) OrElse keyData = (Keys.Shift Or Keys.Down)) Then
             Dim Messaggio As New TalteLor(False)
             Messaggio.Messaggio("In questo menù non è consentita la multiselezione")
             Messaggio.ShowDialog()
@@ -192,8 +191,8 @@ Partial Class Menu
                 If Me.DesignMode Then Return
 
                 If Menuvoci.Items.Count > 0 Then
-                    ' A list that has items but no selection makes SelectedItem Nothing here. The
-                    ' resulting exception goes to the catch below.
+                    ' A list that has items but no selection keeps the last position.
+                    If Menuvoci.SelectedItem Is Nothing Then Return
                     Dim selectedOption = Menuvoci.SelectedItem.ToString()
                     ' Salvo la posizione per ripristinarla successivamente
                     ultimoelemento = Menuvoci.SelectedIndex
@@ -257,12 +256,8 @@ Partial Class Menu
 
         ' Verifica  invoke
         If Me.InvokeRequired Then
-            ' The result of the marshalled call is discarded, so a call from another thread always
-            ' returns False.
-            Me.Invoke(Sub()
-                          FocusVoci()
-                      End Sub)
-            Return False
+            ' The call runs on the control's thread and its result is handed back.
+            Return CBool(Me.Invoke(New Func(Of Boolean)(AddressOf FocusVoci)))
         End If
 
         Try
@@ -394,11 +389,8 @@ Partial Class Menu
 
         ' Verifica invoke
         If Me.InvokeRequired Then
-            ' The marshalled result is discarded, so callers on other threads always get -1.
-            Me.Invoke(Sub()
-                          elementovoceselezionato()
-                      End Sub)
-            Return -1
+            ' The call runs on the control's thread and its result is handed back.
+            Return CInt(Me.Invoke(New Func(Of Integer)(AddressOf elementovoceselezionato)))
         End If
 
         Try

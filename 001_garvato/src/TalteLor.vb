@@ -428,6 +428,7 @@ Public Class TalteLor
                             labelmessaggio.Enabled = True
                         End If
                         labelmessaggio.Focus()
+                        Return True
                     Else
                         Dispose()
                     End If
@@ -456,13 +457,15 @@ Public Class TalteLor
                         End If
                         Me.Focus()
                         labelmessaggio.Focus()
+                        Return True
                     Else
                         Me.Close()
                     End If
                 End If
             End If
             ' Every key other than Alt, Up and Down reaches the Else below and disposes the form,
-            ' including Enter and Escape after the branches above have run.
+            ' Enter and Escape included, unless they acted in the options menu: the message then
+            ' stays, as the branches above leave it.
             If keyData = Keys.Up Then
                 lettura.LeggiTesto(labelmessaggio.Text)
 

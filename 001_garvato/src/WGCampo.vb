@@ -265,8 +265,8 @@ Public Class WGCampo
     Private Sub numericocontrollo(sender As Object, e As KeyPressEventArgs)
         Try
             If solonumeri Then
-                ' Only letters are blocked. Digits, punctuation and symbols can still be typed.
-                If Char.IsLetter(e.KeyChar) Then
+                ' Only digits and control keys such as Backspace get through.
+                If Not Char.IsControl(e.KeyChar) AndAlso Not Char.IsDigit(e.KeyChar) Then
                     e.Handled = True
                     Dim messaggio As New TalteLor(False)
                     messaggio.Messaggio("Non sono consentite lettere o altri simboli, solo numeri")
@@ -394,9 +394,10 @@ Public Class WGCampo
         If parola = "" Then
 
         Else
-            Dim startIndex As Integer = campo.SelectionStart
-            ' The search starts at the caret and matches whole words only. A match becomes the
-            ' selection. When nothing is found, the selection stays as it was.
+            Dim startIndex As Integer = campo.SelectionStart + campo.SelectionLength
+            ' The search starts after the selection, so a word found before is passed over, and
+            ' matches whole words only. A match becomes the selection. When nothing is found, the
+            ' selection stays as it was.
             Dim trovata As Integer = campo.Find(parola, startIndex, RichTextBoxFinds.WholeWord)
             ' Mono's Find gives the place but, unlike Windows, does not select it.
             If trovata >= 0 Then campo.Select(trovata, parola.Length)
@@ -684,7 +685,8 @@ Public Class WGCampo
         Using currentProcess As Process = Process.GetCurrentProcess()
             Using currentModule As ProcessModule = currentProcess.MainModule
                 ' Thread id 0 makes the low-level hook system-wide, so key presses meant for other
-                ' applications also pass through HookCallback while this form exists.
+                ' applications also pass through HookCallback while this form exists; it acts only
+                ' while the form is shown.
                 Return SetWindowsHookEx(WH_KEYBOARD_LL, proc, GetModuleHandle(currentModule.ModuleName), 0)
             End Using
         End Using
@@ -696,8 +698,10 @@ Public Class WGCampo
         Dim vkCode As Integer = Marshal.ReadInt32(lParam)
         Dim key As Keys = CType(vkCode, Keys)
         ' wParam is not checked, so a Left Alt key-down and its key-up each call apriopzioni. The
-        ' MenuOpzioniAperto guard turns the second call into a no-op.
-        If key = Keys.LMenu Then
+        ' MenuOpzioniAperto guard turns the second call into a no-op. Only a shown field answers:
+        ' it hides itself whenever another window takes the focus, so Left Alt pressed there is
+        ' left to that window.
+        If key = Keys.LMenu AndAlso Me.Visible Then
             apriopzioni()
         End If
         ' The key is always passed on, so the focused window still receives Left Alt and other

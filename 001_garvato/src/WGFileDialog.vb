@@ -248,13 +248,14 @@ Public Class WGFileDialog
 
                         Dim di As New DirectoryInfo(dir)
                         ' The subfolder list is read only to test access; a folder that throws
-                        ' UnauthorizedAccessException is left out. Any other exception ends the
-                        ' loop and the folders collected so far are returned.
+                        ' UnauthorizedAccessException or an I/O error is left out, and the loop
+                        ' goes on with the next one.
                         Dim subDirectories As DirectoryInfo() = di.GetDirectories()
                         accessibleDirectories.Add(dir)
 
                     Catch ex As UnauthorizedAccessException
                         ' Ignora le directory senza accesso
+                    Catch ex As IOException
                     End Try
                 Next
 
@@ -370,7 +371,8 @@ Public Class WGFileDialog
 
 
                 ' A new menu is built on each folder pick; scelta disposes it once a choice
-                ' arrives.
+                ' arrives, and one left over from before is disposed here.
+                menusink.Dispose()
                 menusink = New WGMenuId
                 AddHandler menusink.sceltaeseguita, AddressOf scelta
                 menusink.AggiungiVoce("Vai alla cartella " + currentDirectory, "v.cartellasuc")
@@ -473,12 +475,13 @@ Public Class WGFileDialog
                 Dim previousState As NavigazioneStato = history(history.Count - 1)
                 history.RemoveAt(history.Count - 1) ' Rimuovi lo stato dall'elenco
                 currentDirectory = previousState.Directory
-                ' Returning to the drive list leaves currentDirectory set to the marker, not to an
-                ' empty string.
+                ' Returning to the drive list clears currentDirectory, so a drive opened again
+                ' starts as the first one did.
                 If currentDirectory = "sceltadisco" Then
                     lista.multiselezioneconsentita = False
                     sceltadrive()
                     lista.SelezionaElemento(0)
+                    currentDirectory = Nothing
                 Else
                     CaricaDirectory(currentDirectory)
                     ' Seleziona l'indice che era precedentemente selezionato
@@ -566,8 +569,7 @@ Public Class WGFileDialog
     Public Function chiudi() As String
 
         lista.abbandona()
-        ' Returns Nothing before any navigation, and the "sceltadisco" marker after going back to
-        ' the drive list.
+        ' Returns Nothing before any navigation and after going back to the drive list.
         Return currentDirectory
     End Function
 

@@ -128,7 +128,7 @@ Imports System.Runtime.InteropServices
     ''' </summary>
     Sub New()
         Try
-            menuvoci.Dock = DockStyle.Fill
+            menuvoci.Dock = DockStyle.None
             Me.Controls.Add(menuvoci)
             Me.Controls.Add(titololb)
             Me.TopMost = True
@@ -202,7 +202,7 @@ Imports System.Runtime.InteropServices
                 menuvoci.Width = 800
                 menuvoci.Height = 800
                 menuvoci.Location = New Point(10, 140)
-                menuvoci.Top = titololb.Top + titololb.Width + 5
+                menuvoci.Top = titololb.Top + titololb.Height + 5
                 menuvoci.Font = New Font("Arial", 30, FontStyle.Italic)
                 ' This throws if no entries exist, so AggiungiVoce must be called before this
                 ' method.
@@ -237,6 +237,7 @@ Imports System.Runtime.InteropServices
                     RelazErr.Messaggio("Si è verificato un errore imprevisto: Titolo del menù non presente")
                     RelazErr.ShowDialog()
                     Me.Dispose()
+                    Return
                 End If
                 Me.ControlBox = False
 

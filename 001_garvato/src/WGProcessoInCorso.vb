@@ -231,7 +231,8 @@ Partial Public Class WGProcessoInCorso
     Public Sub Fine()
         Try
             controlloTimer.Stop()
-
+            ' A form already gone has nothing left to close, and its handle never comes back.
+            If Me.IsDisposed Then Return
 
             ' Se la maniglia della finestra è già stata creata
             If Me.IsHandleCreated Then

@@ -227,7 +227,9 @@ Class WGLista
 				End If
 
 			End If
-			If Char.IsLetter(ChrW(e.KeyCode)) Then
+			' Only the letter keys search: the codes of function keys and keypad digits are those of
+			' lowercase letters.
+			If e.KeyCode >= Keys.A AndAlso e.KeyCode <= Keys.Z Then
 				SelezionaVoceConLettera(ChrW(e.KeyCode))
 			End If
 		Catch ex As Exception
@@ -244,10 +246,10 @@ Class WGLista
 			Me.Invoke(New Action(AddressOf pulisci))
 		Else
 			Try
-				' IdElementi is not cleared, so its ids stay after the entries go, and IdPresenti
-				' can still return True.
+				' The ids go with their entries.
 				If Items.Count > 0 Then
 					Items.Clear()
+					IdElementi.Clear()
 					seleziona = False
 				End If
 			Catch ex As Exception
@@ -366,11 +368,11 @@ Class WGLista
 			ultimoelementoselezionato = CInt(Me.Invoke(New Func(Of Integer)(AddressOf ultimoelementoselezionato)))
 		Else
 			Try
-				' Returns -1 when entries exist but none is selected. With no entries the function
-				' falls through and returns 0.
+				' Returns -1 when entries exist but none is selected, and when there are none.
 				If Items.Count > 0 Then
 					Return SelectedIndex
 				End If
+				Return -1
 
 			Catch ex As Exception
 				If Debugger.IsAttached Then Throw
@@ -398,8 +400,10 @@ Class WGLista
 				If Items.Count = 0 Then
 					SelectedIndex = 0
 				Else
+					WriteLog.ScriviLog(ex.Message & ex.StackTrace)
 					Dim msg As New TalteLor(False)
-					msg.Messaggio("Non sono presenti voci nel menù")
+					msg.Messaggio("Si è verificato un errore: " & ex.Message)
+					msg.ShowDialog()
 				End If
 
 			Catch ex As Exception

@@ -13,6 +13,66 @@ Public Class MenuTests
         Assert.True(menu.IsDisposed OrElse Not menu.Visible)
     End Sub
 
+    ''' <summary>
+    ''' Shift with an arrow is refused with its message, Shift with another key is not; Down in a
+    ''' menu with no entries does nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub WGMenuRifiutaSoloLaMultiselezioneEResisteSenzaVoci()
+        Dim menu As New WGMenu
+        menu.aggiungi("Editor", Sub() Return)
+        menu.aggiungi("Web", Sub() Return)
+        menu.avvia("Menù di prova")
+        Assert.Empty(ConShift(menu, Keys.Tab))
+        Assert.Equal({"In questo menù non è consentita la multiselezione. Premere un tasto per continuare"}, ConShift(menu, Keys.Down))
+        menu.Close()
+        Dim vuoto As New WGMenu
+        vuoto.avvia("Menù vuoto")
+        Assert.Empty(Tastiera.MessaggiDurante(Sub()
+                                                  Tastiera.DopoFinestra(Of WGMenu)("key Down")
+                                                  Attendi(Function() False, 1500)
+                                              End Sub))
+        vuoto.Close()
+    End Sub
+
+    ''' <summary>
+    ''' Presses the key with the real Shift held and returns the messages it opened.
+    ''' </summary>
+    Private Function ConShift(menu As WGMenu, tasto As Keys) As List(Of String)
+        Return Tastiera.MessaggiDurante(Sub()
+                                            Tastiera.Xdotool("keydown shift")
+                                            Attendi(Function() Control.ModifierKeys.HasFlag(Keys.Shift))
+                                            Tastiera.Premi(menu, Keys.Shift Or tasto)
+                                            Tastiera.Xdotool("keyup shift")
+                                            Attendi(Function() Not Control.ModifierKeys.HasFlag(Keys.Shift))
+                                        End Sub)
+    End Function
+
+    ''' <summary>
+    ''' The entry list answers a call from another thread with its real state, and a cleared
+    ''' selection is no error.
+    ''' </summary>
+    <Fact>
+    Public Sub MenuRispondeDaUnAltroThreadEAccettaNessunaSelezione()
+        Dim voci As New garvato.Menu
+        voci.aggiungi("uno", Nothing)
+        voci.aggiungi("due", Nothing)
+        Dim finestra = voci.Handle
+        voci.selezionavoce(1)
+        Dim indice = -2
+        Dim fuoco = False
+        Dim lavoro As New Threading.Thread(Sub()
+                                               indice = voci.elementovoceselezionato()
+                                               fuoco = voci.FocusVoci()
+                                           End Sub)
+        lavoro.Start()
+        Assert.True(Attendi(Function() Not lavoro.IsAlive))
+        Assert.Equal(1, indice)
+        Assert.True(fuoco)
+        Assert.Empty(Tastiera.MessaggiDurante(Sub() voci.selezionavoce(-1)))
+        voci.Dispose()
+    End Sub
+
     <Fact>
     Public Sub WGMenuListaInviaIdEdEscPremuto()
         Dim ricevuti As New List(Of String)
@@ -73,5 +133,28 @@ Public Class MenuTests
         Assert.Equal({IO.Path.Combine(cartella, "dentro", "c.mp3")}, scelti)
         Assert.False(lista.Visible)
         IO.Directory.Delete(cartella, True)
+
+        ' Back at the drive list and into a drive again, multi-selection is on as the first time.
+        Dim risorse As New WGFileDialog With {.MultiselezioneConsentita = True}
+        Dim multipla As New List(Of Boolean)
+        Dim menu = Function() Application.OpenForms.OfType(Of WGMenuId)().Last()
+        Tastiera.Passi(Sub()
+                           lista = Application.OpenForms.OfType(Of WGMenuLista)().Last()
+                           Tastiera.Apri(lista, "/")
+                       End Sub,
+                       Sub()
+                           Tastiera.Apri(menu(), "Vai alla cartella /")
+                           multipla.Add(lista.multiselezioneconsentita)
+                           Tastiera.Premi(lista, Keys.Escape)
+                           Tastiera.Apri(lista, "/")
+                       End Sub,
+                       Sub()
+                           Tastiera.Apri(menu(), "Vai alla cartella /")
+                           multipla.Add(lista.multiselezioneconsentita)
+                           Tastiera.Premi(lista, Keys.Escape)
+                           Tastiera.Premi(lista, Keys.Escape)
+                       End Sub)
+        risorse.Avvia()
+        Assert.Equal({True, True}, multipla)
     End Sub
 End Class

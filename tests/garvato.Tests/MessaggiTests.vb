@@ -4,18 +4,31 @@ Imports System.IO
 ''' Messages, questions, the progress window and the log.
 ''' </summary>
 Public Class MessaggiTests
+    ''' <summary>
+    ''' Alt then Enter copies the message, Alt then Esc closes the options: each time the message
+    ''' stays and Up or Down read it again; another key closes it.
+    ''' </summary>
     <Fact>
     Public Sub AltEInvioCopianoIlMessaggio()
         Dim messaggio As New TalteLor(False)
         messaggio.Messaggio("Testo da copiare")
-        Tastiera.DopoFinestra(Of TalteLor)("key alt", "sleep 0.5", "key Return")
-        messaggio.ShowDialog()
+        Tastiera.DopoFinestra(Of TalteLor)("key alt", "sleep 0.5", "key Return", "sleep 0.5", "key Up", "key alt", "sleep 0.5", "key Escape", "sleep 0.5", "key Down", "key space")
+        Dim uscita As New StringWriter
+        Dim console = System.Console.Out
+        System.Console.SetOut(uscita)
+        Try
+            messaggio.ShowDialog()
+        Finally
+            System.Console.SetOut(console)
+        End Try
         Assert.Equal("Testo da copiare. Premere un tasto per continuare", Clipboard.GetText())
+        Assert.Equal(3, uscita.ToString().Split({Environment.NewLine}, StringSplitOptions.None).Count(Function(riga) riga = Clipboard.GetText()))
     End Sub
 
     <Fact>
     Public Sub DomandaRispondeSiNoEAnnulla()
         Dim risposte As New List(Of DialogResult)
+        Dim coperti As New List(Of Boolean)
         For indice = 0 To 2
             Dim voce = indice
             Dim domanda As New WGDomanda
@@ -24,6 +37,7 @@ Public Class MessaggiTests
             AddHandler scelta.Tick, Sub()
                                         scelta.Stop()
                                         Dim menu = Application.OpenForms.OfType(Of WGMenuId)().Last()
+                                        coperti.Add(menu.Controls.OfType(Of Label)().Single().Bounds.IntersectsWith(menu.Controls.OfType(Of ListBox)().Single().Bounds))
                                         Tastiera.Sposta(menu, voce)
                                         Tastiera.Premi(menu, Keys.Enter)
                                     End Sub
@@ -31,6 +45,8 @@ Public Class MessaggiTests
             domanda.avvia("Salvare?", True)
         Next
         Assert.Equal({DialogResult.Yes, DialogResult.No, DialogResult.Cancel}, risposte.ToArray())
+        ' The question stands above the answers, not under them.
+        Assert.Equal({False, False, False}, coperti)
     End Sub
 
     <Fact>
@@ -46,6 +62,10 @@ Public Class MessaggiTests
         lavoro.Start()
         processo.Avvia("Copia in corso", True)
         Assert.True(Attendi(Function() processo.IsDisposed))
+        ' Called again once the window is gone, Fine returns.
+        Dim ancora As New Threading.Thread(AddressOf processo.Fine) With {.IsBackground = True}
+        ancora.Start()
+        Assert.True(Attendi(Function() Not ancora.IsAlive, 3000))
     End Sub
 
     <Fact>
@@ -55,13 +75,20 @@ Public Class MessaggiTests
         Dim ieri = Date.Now.AddDays(-1).ToString("yyyy-MM-dd") & ".txt"
         File.WriteAllText(Path.Combine(cartella, ieri), "ieri")
         Dim registro As New Logger
+        Dim oggi = Path.Combine(cartella, Date.Now.ToString("yyyy-MM-dd") & ".txt")
+        Dim voci = Function() If(File.Exists(oggi), File.ReadAllLines(oggi).Count(Function(riga) riga.EndsWith(": voce di prova")), 0)
+        Dim prima = voci()
         registro.ScriviLog("voce di prova")
-        Dim settimana = $"{Date.Now.Year}-W{Globalization.CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(Date.Now, Globalization.CalendarWeekRule.FirstDay, DayOfWeek.Monday)}"
+        ' The same message again within five seconds is not written twice.
+        registro.ScriviLog("voce di prova")
+        Assert.Equal(prima + 1, voci())
+        Dim data = Date.Now.AddDays(-1)
+        Dim settimana = $"{data.Year}-W{Globalization.CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(data, Globalization.CalendarWeekRule.FirstDay, DayOfWeek.Monday)}"
         Dim spostato = Path.Combine(cartella, "log precedenti", settimana, ieri)
         Assert.False(File.Exists(Path.Combine(cartella, ieri)))
         Assert.Equal("ieri", File.ReadAllText(spostato))
         Dim altro As New Logger
-        Assert.Contains("voce di prova", File.ReadAllText(Path.Combine(cartella, Date.Now.ToString("yyyy-MM-dd") & ".txt")))
+        Assert.Contains("voce di prova", File.ReadAllText(oggi))
         File.Delete(spostato)
     End Sub
 End Class

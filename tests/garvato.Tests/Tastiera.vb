@@ -109,6 +109,26 @@ Friend Module Tastiera
     End Function
 
     ''' <summary>
+    ''' Runs azione and closes every message that opens meanwhile or in the half second after it,
+    ''' modal ones included; returns their texts.
+    ''' </summary>
+    Public Function MessaggiDurante(azione As Action) As List(Of String)
+        Dim testi As New List(Of String)
+        Dim chiudi As New Timer With {.Interval = 100}
+        AddHandler chiudi.Tick, Sub()
+                                    For Each messaggio In Application.OpenForms.OfType(Of garvato.TalteLor)().Where(Function(f) f.Visible).ToList()
+                                        testi.Add(messaggio.Controls.OfType(Of Label)().First().Text)
+                                        messaggio.Close()
+                                    Next
+                                End Sub
+        chiudi.Start()
+        azione()
+        Attendi(Function() False, 500)
+        chiudi.Dispose()
+        Return testi
+    End Function
+
+    ''' <summary>
     ''' Lets the forms run until condizione holds, for ten seconds at most or the given milliseconds.
     ''' </summary>
     Public Function Attendi(condizione As Func(Of Boolean), Optional millisecondi As Integer = 10000) As Boolean

@@ -3,32 +3,36 @@
 ''' </summary>
 Public Class TastieraTests
     ''' <summary>
-    ''' Left Alt opens the field's options; Ricerca asks the word and selects it in the text; a
-    ''' multi-line field pastes text of several lines.
+    ''' Left Alt opens the field's options; Ricerca asks the word and selects it in the text, the
+    ''' next one each time; a multi-line field pastes text of several lines.
     ''' </summary>
     <Fact>
     Public Sub AltSinistroApreLeOpzioniRicercaSelezionaLaParolaEIncollaPiuRighe()
         Dim campo As New WGCampo
         campo.aggiungiopzione("Salva", Sub() Return)
-        campo.init("Editor", "uno due tre", True)
+        campo.init("Editor", "tre due tre", True)
         campo.avvia()
-        Tastiera.Xdotool("key alt")
-        Dim opzioni As ListBox = Nothing
-        Assert.True(Attendi(Function()
-                                opzioni = campo.Controls.OfType(Of ListBox)().FirstOrDefault(Function(l) l.Visible)
-                                Return opzioni IsNot Nothing
-                            End Function))
-        Assert.Equal({"Salva", "Taglia", "Copia", "Incolla", "Seleziona riga corrente", "Seleziona tutto", "Ricerca", "Chiudi campo"},
-                     opzioni.Items.Cast(Of String)())
-        opzioni.SelectedIndex = opzioni.Items.IndexOf("Ricerca")
-        Tastiera.Passi(Sub()
-                           Dim parola = Application.OpenForms.OfType(Of Campi)().Last()
-                           parola.Controls.OfType(Of TextBox)().Single().Text = "tre"
-                           Tastiera.Premi(parola, Keys.Enter)
-                       End Sub)
-        Tastiera.Premi(campo, Keys.Enter)
         Dim testo = campo.Controls.OfType(Of RichTextBox)().Single()
-        Assert.True(Attendi(Function() testo.SelectedText = "tre"))
+        For Each inizio In {0, 8}
+            Dim parola As Campi = Nothing
+            Tastiera.Xdotool("key alt")
+            Dim opzioni As ListBox = Nothing
+            Assert.True(Attendi(Function()
+                                    opzioni = campo.Controls.OfType(Of ListBox)().FirstOrDefault(Function(l) l.Visible)
+                                    Return opzioni IsNot Nothing
+                                End Function))
+            Assert.Equal({"Salva", "Taglia", "Copia", "Incolla", "Seleziona riga corrente", "Seleziona tutto", "Ricerca", "Chiudi campo"},
+                         opzioni.Items.Cast(Of String)())
+            opzioni.SelectedIndex = opzioni.Items.IndexOf("Ricerca")
+            Tastiera.Passi(Sub()
+                               parola = Application.OpenForms.OfType(Of Campi)().Last()
+                               parola.Controls.OfType(Of TextBox)().Single().Text = "tre"
+                               Tastiera.Premi(parola, Keys.Enter)
+                           End Sub)
+            Tastiera.Premi(campo, Keys.Enter)
+            Assert.True(Attendi(Function() testo.SelectedText = "tre" AndAlso testo.SelectionStart = inizio))
+            Assert.True(Attendi(Function() parola.IsDisposed))
+        Next
 
         ' Ctrl+V pastes text of several lines once; a refusal message would be closed here.
         Clipboard.SetText("a" & vbLf & "b")
@@ -41,22 +45,39 @@ Public Class TastieraTests
         Tastiera.Premi(campo, Keys.Control Or Keys.V)
         Assert.True(Attendi(Function() chiusi))
         Assert.Equal("a" & vbLf & "b", testo.Text)
+
+        ' While another window has the focus the field is hidden, and Left Alt there leaves its
+        ' options closed.
+        Dim sopra As New TalteLor(False)
+        sopra.Messaggio("sopra")
+        sopra.Show()
+        Assert.True(Attendi(Function() Not campo.Visible))
+        Tastiera.Xdotool("key alt")
+        Attendi(Function() False, 500)
+        sopra.Close()
+        Assert.True(Attendi(Function() campo.Visible))
+        Assert.Empty(campo.Controls.OfType(Of ListBox)().Where(Function(l) l.Visible))
         campo.chiudi()
     End Sub
 
+    ''' <summary>
+    ''' Tab speaks the caption of the current field; Alt is held back with its message.
+    ''' </summary>
     <Fact>
-    Public Sub TabLeggeIlTitoloDelCampoCorrente()
+    Public Sub TabLeggeIlTitoloDelCampoCorrenteEAltNonHaOpzioni()
         Dim campi As New Campi
         campi.Aggiungi("Nome", "c.nome")
         campi.Aggiungi("Cognome", "c.cognome")
         Dim uscita As New IO.StringWriter
         Dim console = System.Console.Out
         System.Console.SetOut(uscita)
+        Dim messaggi As List(Of String) = Nothing
         Dim avvio As New Timer With {.Interval = 200}
         AddHandler avvio.Tick, Sub()
                                    avvio.Stop()
                                    Tastiera.Xdotool("key Tab")
                                    Attendi(Function() uscita.ToString().Contains("Nome"))
+                                   messaggi = Tastiera.MessaggiDurante(Sub() Tastiera.Xdotool("key alt"))
                                    Tastiera.Premi(campi, Keys.Escape)
                                End Sub
         avvio.Start()
@@ -66,5 +87,42 @@ Public Class TastieraTests
             System.Console.SetOut(console)
         End Try
         Assert.Contains("Nome", uscita.ToString().Split({Environment.NewLine}, StringSplitOptions.None))
+        Assert.Equal({"Non sono presenti opzioni in questo contesto. Premere un tasto per continuare"}, messaggi)
+    End Sub
+
+    ''' <summary>
+    ''' Enter on the last field ends the form only once every required field is filled and a date
+    ''' is valid; shown again, at its first field, the form ends the same way, and once it is gone
+    ''' Alt is no longer held back.
+    ''' </summary>
+    <Fact>
+    Public Sub InvioSullUltimoCampoControllaICampiEChiude()
+        Dim campi As New Campi
+        campi.Aggiungi("Nome", "c.nome", True)
+        campi.AggiungiData("Data", "c.data")
+        Dim fini = 0
+        AddHandler campi.Fine, Sub() fini += 1
+        Dim rifiuti As New List(Of List(Of String))
+        Tastiera.Passi(Sub()
+                           Dim caselle = campi.Controls.OfType(Of TextBox)().ToList()
+                           Tastiera.Premi(campi, Keys.Up)
+                           rifiuti.Add(Tastiera.MessaggiDurante(Sub() Tastiera.Premi(campi, Keys.Enter)))
+                           caselle(0).Text = "Anna"
+                           caselle(1).Text = "31/02/2026"
+                           rifiuti.Add(Tastiera.MessaggiDurante(Sub() Tastiera.Premi(campi, Keys.Enter)))
+                           caselle(1).Text = "28/02/2026"
+                           Tastiera.Premi(campi, Keys.Enter)
+                       End Sub)
+        campi.avvia()
+        Assert.Equal(1, fini)
+        Assert.Equal({"non è stato inserito alcun valore, si prega di riempire il campo. Premere un tasto per continuare"}, rifiuti(0))
+        Assert.Equal({"La data inserita non è valida. Si prega di inserire una data nel formato gg/MM/aaaa.. Premere un tasto per continuare"}, rifiuti(1))
+        campi.avvia()
+        Tastiera.Premi(campi, Keys.Up)
+        Tastiera.Premi(campi, Keys.Enter)
+        Assert.Equal(2, fini)
+        Assert.Equal("28/02/2026", campi.RecuperaValore("c.data"))
+        campi.Dispose()
+        Assert.Empty(Tastiera.MessaggiDurante(Sub() Tastiera.Xdotool("key alt")))
     End Sub
 End Class
