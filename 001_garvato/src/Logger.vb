@@ -127,8 +127,16 @@ Public Class Logger
                 Directory.CreateDirectory(previouslogdir)
             End If
 
-            ' Sposta il file precedente nella directory della settimana corrispondente
-            File.Move(precedentlog, Path.Combine(previouslogdir, $"{yesterdayDateStr}.txt"))
+            ' Sposta il file precedente nella directory della settimana corrispondente. A log of
+            ' yesterday written again after it was moved, by a program left running past
+            ' midnight, is added to the one moved before.
+            Dim archiviato As String = Path.Combine(previouslogdir, $"{yesterdayDateStr}.txt")
+            If File.Exists(archiviato) Then
+                File.AppendAllText(archiviato, File.ReadAllText(precedentlog))
+                File.Delete(precedentlog)
+            Else
+                File.Move(precedentlog, archiviato)
+            End If
 
         End If
 

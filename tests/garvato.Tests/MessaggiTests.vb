@@ -73,6 +73,10 @@ Public Class MessaggiTests
         Dim cartella = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "synotor", "log")
         Directory.CreateDirectory(cartella)
         Dim ieri = Date.Now.AddDays(-1).ToString("yyyy-MM-dd") & ".txt"
+        Dim data = Date.Now.AddDays(-1)
+        Dim settimana = $"{data.Year}-W{Globalization.CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(data, Globalization.CalendarWeekRule.FirstDay, DayOfWeek.Monday)}"
+        Dim spostato = Path.Combine(cartella, "log precedenti", settimana, ieri)
+        If File.Exists(spostato) Then File.Delete(spostato)
         File.WriteAllText(Path.Combine(cartella, ieri), "ieri")
         Dim registro As New Logger
         Dim oggi = Path.Combine(cartella, Date.Now.ToString("yyyy-MM-dd") & ".txt")
@@ -82,12 +86,12 @@ Public Class MessaggiTests
         ' The same message again within five seconds is not written twice.
         registro.ScriviLog("voce di prova")
         Assert.Equal(prima + 1, voci())
-        Dim data = Date.Now.AddDays(-1)
-        Dim settimana = $"{data.Year}-W{Globalization.CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(data, Globalization.CalendarWeekRule.FirstDay, DayOfWeek.Monday)}"
-        Dim spostato = Path.Combine(cartella, "log precedenti", settimana, ieri)
         Assert.False(File.Exists(Path.Combine(cartella, ieri)))
         Assert.Equal("ieri", File.ReadAllText(spostato))
+        ' Yesterday's log written again after it was moved goes after the part moved before.
+        File.WriteAllText(Path.Combine(cartella, ieri), " e dopo")
         Dim altro As New Logger
+        Assert.Equal("ieri e dopo", File.ReadAllText(spostato))
         Assert.Contains("voce di prova", File.ReadAllText(oggi))
         File.Delete(spostato)
     End Sub
