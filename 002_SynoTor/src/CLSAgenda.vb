@@ -408,10 +408,10 @@ Class CLSAgenda
     Public Function SegnaPassati(data As String)
         Try
             For Each node As XmlElement In doc.DocumentElement.GetElementsByTagName("appuntamento")
-                ' Only ora_fine is compared, not the data element. Both strings are parsed with
-                ' the current culture. Equal times do not count as past, and nothing is ever set
-                ' back to "futuro".
-                If DateTime.Parse(node("ora_fine").InnerText) < DateTime.Parse(data) Then
+                ' The appointment's date with its ora_fine is compared. Both strings are parsed
+                ' with the current culture. Equal times do not count as past, and nothing is ever
+                ' set back to "futuro".
+                If DateTime.Parse(node("data").InnerText & " " & node("ora_fine").InnerText) < DateTime.Parse(data) Then
                     ' If a later ora_fine fails to parse, the nodes changed so far stay changed in
                     ' memory but the file is not saved.
                     node("stato").InnerText = "passato"

@@ -45,10 +45,14 @@ Class CLSDati
                 Throw New ArgumentException("La nuova password non soddisfa i requisiti di sicurezza.")
             End If
 
+            ' The data are read with the old password and saved with the new one before the key
+            ' changes, so a failure leaves the key and the data as they were.
             Dim chiavePrivata() As Byte = Decripta(File.ReadAllBytes(privateKeyPath), vecchiaPassword)
-            File.WriteAllBytes(privateKeyPath, Cripta(chiavePrivata, nuovaPassword))
-            CaricaDati(vecchiaPassword)
+            If Not CaricaDati(vecchiaPassword) Then
+                Throw New InvalidDataException("I dati non sono leggibili con la password attuale.")
+            End If
             SalvaDati(nuovaPassword)
+            File.WriteAllBytes(privateKeyPath, Cripta(chiavePrivata, nuovaPassword))
             Return True
         Catch ex As Exception
             Dim logg As New garvato.Logger
@@ -198,7 +202,10 @@ Class CLSDati
         End Try
     End Function
 
-    Public Sub CaricaDati(password As String)
+    ''' <summary>
+    ''' False when the data file is there but can't be read.
+    ''' </summary>
+    Public Function CaricaDati(password As String) As Boolean
         Try
             If File.Exists(filePath) Then
                 Dim encryptedData() As Byte = File.ReadAllBytes(filePath)
@@ -209,11 +216,13 @@ Class CLSDati
                     dati = CType(serializer.Deserialize(flusso), List(Of Dato))
                 End Using
             End If
+            Return True
         Catch ex As Exception
             Dim logg As New garvato.Logger
             logg.ScriviLog(ex.Message & ex.StackTrace)
+            Return False
         End Try
-    End Sub
+    End Function
 
     Private Sub AssicuraCartellaEsiste()
         Try
@@ -239,6 +248,8 @@ Class CLSDati
         Catch ex As Exception
             Dim logg As New garvato.Logger
             logg.ScriviLog(ex.Message & ex.StackTrace)
+            ' The caller reports the failure instead of success.
+            Throw
         End Try
     End Sub
 
@@ -250,6 +261,8 @@ Class CLSDati
         Catch ex As Exception
             Dim logg As New garvato.Logger
             logg.ScriviLog(ex.Message & ex.StackTrace)
+            ' The caller reports the failure instead of success.
+            Throw
         End Try
     End Sub
 
@@ -285,6 +298,8 @@ Class CLSDati
         Catch ex As Exception
             Dim logg As New garvato.Logger
             logg.ScriviLog(ex.Message & ex.StackTrace)
+            ' The caller reports the failure instead of success.
+            Throw
         End Try
     End Sub
 

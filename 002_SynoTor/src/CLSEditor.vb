@@ -30,7 +30,8 @@ Class CLSEditor
                 writer.Write(contenuto)
             End Using
         Catch ex As Exception
-            ' Gestisce eventuali errori durante la scrittura del file
+            ' The caller tells the user, as LeggiFile's does.
+            Throw
         End Try
     End Sub
 

@@ -465,6 +465,8 @@ Friend Class FileManager
 
     Private Sub rispostaelimina(rispostadom As DialogResult)
         If rispostadom = DialogResult.Yes Then
+            ' Only what is chosen now is deleted, not what an earlier delete chose.
+            fileecartelle.Clear()
             fileecartelle.AddRange(lista.ottienielementi)
             processoincorso = New WGProcessoInCorso
             ' Deletion runs on its own thread so the progress window can be shown while it works.
@@ -508,7 +510,9 @@ Friend Class FileManager
                         tagliaelementi()
                     End If
                 Else
-                    elementi.AddRange(RecuperaDallaClipboard())
+                    ' The clipboard is read on the list's thread, as it needs a single-threaded
+                    ' apartment, which this worker is not.
+                    elementi.AddRange(CType(lista.Invoke(New Func(Of List(Of String))(AddressOf RecuperaDallaClipboard)), List(Of String)))
                     If copia Then
                         incollaelementi()
                     ElseIf taglia Then
@@ -522,12 +526,19 @@ Friend Class FileManager
 
     ''' <summary>
     ''' Reloads the current folder and closes the progress window once the paste has ended, whether
-    ''' it succeeded or not.
+    ''' it succeeded or not; an error is then shown.
     ''' </summary>
     Private Sub BackgroundWorker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
         ' Questo metodo viene chiamato quando il BackgroundWorker completa l'operazione
         CaricaDirectory(currentDirectory)
         processoincorso.Fine()
+        ' A paste stopped by an error, such as a name already there, says so.
+        If e.Error IsNot Nothing Then
+            WriteLog.ScriviLog(e.Error.Message & e.Error.StackTrace)
+            Dim messaggio As New TalteLor(False)
+            messaggio.Messaggio("Si è verificato un'errore: " & e.Error.Message)
+            messaggio.ShowDialog()
+        End If
     End Sub
 
     Private Sub tagliaelementi()

@@ -33,6 +33,8 @@ Public Class FileSystem
         operazione.fAnyOperationsAborted = 0
         operazione.hNameMappings = IntPtr.Zero
         Dim esito As Integer = Win32.SHFileOperation(operazione)
+        Marshal.FreeHGlobal(operazione.pFrom)
+        Marshal.FreeHGlobal(operazione.pTo)
         If esito <> 0 Then
             Return False
         Else
@@ -60,6 +62,7 @@ Public Class FileSystem
         operazione.fAnyOperationsAborted = 0
         operazione.hNameMappings = IntPtr.Zero
         Dim esito As Integer = Win32.SHFileOperation(operazione)
+        Marshal.FreeHGlobal(operazione.pFrom)
         If esito <> 0 Then
             Return False
         Else
@@ -81,6 +84,8 @@ Public Class FileSystem
         operazione.fAnyOperationsAborted = 0
         operazione.hNameMappings = IntPtr.Zero
         Dim esito As Integer = Win32.SHFileOperation(operazione)
+        Marshal.FreeHGlobal(operazione.pFrom)
+        Marshal.FreeHGlobal(operazione.pTo)
         If esito <> 0 Then
             Return False
         Else

@@ -147,7 +147,7 @@ Class MenuAgenda
             orafine = campi.RecuperaValore("c.fine")
             note = campi.RecuperaValore("c.note")
             preavviso = campi.RecuperaValore("c.preavviso")
-            frequenza = CLSAgenda.Frequenza.Nessuna
+            ' frequenza keeps the repetition read in modificaappuntamento.
             campi.Dispose()
             ' The Id goes back to text because the agenda methods take the Id as a string.
             risultato = classeagenda.ModificaAppuntamento(idmodifica.ToString, oggetto, nome, orainizio, orafine, note, preavviso, frequenza, data, "")

@@ -54,11 +54,21 @@ Public Class MenuComune
         End If
         Dim file As String = IO.Path.Combine(data, "comuni.xml")
         databasecom = New CLSComuni(file)
-        ' The file is downloaded only when missing. An existing copy is used as it is.
+        ' The file is downloaded only when missing. An existing copy is used as it is. A failed
+        ' download is told, as nothing awaits this task to see it, and the empty file it leaves is
+        ' removed, so the next search downloads again.
         If Not IO.File.Exists(file) Then
-            Using web As New WebClient()
-                Await web.DownloadFileTaskAsync(New Uri("https://downloads.example/data/comuni.xml"), file)
-            End Using
+            Try
+                Using web As New WebClient()
+                    Await web.DownloadFileTaskAsync(New Uri("https://downloads.example/data/comuni.xml"), file)
+                End Using
+            Catch ex As WebException
+                IO.File.Delete(file)
+                Dim mess As New GarvaTo.TalteLor(False)
+                mess.Messaggio("Si è verificato un'errore: " & ex.Message)
+                mess.ShowDialog()
+                Return
+            End Try
         End If
         ' The search form opens only after any download has completed.
         campi = New GarvaTo.Campi()
@@ -67,8 +77,8 @@ Public Class MenuComune
         campi.avvia()
     End Function
     ''' <summary>
-    ''' The typed name is read before Dispose. Each result row shows Nome and carries Cap, which is
-    ''' later passed to visualizza.
+    ''' The typed name is read before Dispose. Each result row shows Nome and carries the ISTAT code,
+    ''' which is later passed to visualizza.
     ''' </summary>
     Private Async Sub ricercacomune()
         Try
@@ -81,14 +91,14 @@ Public Class MenuComune
                     elencocomuni.ImpostaTitolo("Elenco Comuni")
                     elencocomuni.multiselezioneconsentita = False
                     For Each elemento In elenco
-                        elencocomuni.AggiungiElemento(elemento.Nome, elemento.Cap)
+                        elencocomuni.AggiungiElemento(elemento.Nome, elemento.CodiceIstat)
                     Next
                     AddHandler elencocomuni.escpremuto, AddressOf chiudilistacomuni
                     AddHandler elencocomuni.ElementoSelezionato, AddressOf visualizzaDettaglio
                     elencocomuni.avvia(False)
                 Else
-                    Dim cap As String = elenco.Item(0).Cap
-                    visualizza(cap)
+                    Dim codice As String = elenco.Item(0).CodiceIstat
+                    visualizza(codice)
                 End If
             Else
                 Dim mess As New GarvaTo.TalteLor(False)
@@ -100,7 +110,7 @@ Public Class MenuComune
         End Try
     End Sub
     Private Async Sub visualizzaDettaglio()
-        Dim cap As String = elencocomuni.OttieniElemento()
-        visualizza(cap)
+        Dim codice As String = elencocomuni.OttieniElemento()
+        visualizza(codice)
     End Sub
 End Class

@@ -353,6 +353,7 @@ Public Class MenuRiservato
         ' The field is assigned before the empty check, so after an empty entry it holds "".
         password = campi.RecuperaValore("c.passwordcampi")
         If password = "" Then
+            campi.Dispose()
             Dim mex As New garvato.TalteLor
             mex.Messaggio("Password non inserita")
             mex.ShowDialog()

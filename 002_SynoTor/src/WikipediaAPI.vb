@@ -110,8 +110,9 @@ Friend Class WikipediaAPI
             ElseIf String.IsNullOrEmpty(pageName) Then
                 Return "Pagina non trovata."
             End If
-            ' The title is escaped because it can contain spaces, accented letters or ampersands.
-            Dim url As String = $"{apiUrl}?title={Uri.EscapeDataString(pageName)}&action=raw"
+            ' The title is escaped because it can contain spaces, accented letters or ampersands. The
+            ' page is asked as parsed HTML in JSON, the form CleanAndConvertHtml reads.
+            Dim url As String = $"{apiUrl}?action=parse&page={Uri.EscapeDataString(pageName)}&prop=text&format=json"
             Using client As New WebClient()
                 Dim response = client.DownloadString(url)
                 If String.IsNullOrEmpty(response) Then
@@ -228,8 +229,9 @@ Friend Class WikipediaAPI
     Private Function FormatText(input As String) As String
         ' Aggiunge una nuova riga dopo ogni punto e due punti
         input = Regex.Replace(input, "([.:])", "$1" & Environment.NewLine)
-        ' Every run of whitespace, newlines included, becomes one space, and the ends are trimmed.
-        input = Regex.Replace(input, "\s+", " ").Trim()
+        ' Every run of spaces and tabs becomes one space, so the line breaks stay, and the ends are
+        ' trimmed.
+        input = Regex.Replace(input, "[^\S\r\n]+", " ").Trim()
 
         ' Rimuove gli spazi tra una nuova riga vuota e l'altra
         input = Regex.Replace(input, "(\r?\n\s*){2,}", Environment.NewLine & Environment.NewLine)

@@ -42,7 +42,12 @@ Friend Class editor
         If percorsosalvataggio = "" Then
             salvanome()
         Else
-            editorfile.ScriviFile(percorsosalvataggio, campo.ottienitesto()) 'Metodo per scrivere il file
+            Try
+                editorfile.ScriviFile(percorsosalvataggio, campo.ottienitesto()) 'Metodo per scrivere il file
+            Catch ex As Exception
+                MostraErrore(ex)
+                Return
+            End Try
             ' Storing the saved text lets chiuditesto spot unsaved changes by comparison.
             testosalvato = campo.ottienitesto()
             Dim messaggio As New garvato.TalteLor(False)
@@ -73,9 +78,16 @@ Friend Class editor
     End Sub
     Private Sub chiudicampi()
         Dim valore As String = campi.RecuperaValore("v.filename")
+        ' The name form goes with its keyboard hook, which would hold Tab and Alt back.
+        campi.Dispose()
         ' For example, folder C:\Docs and name note give C:\Docs\note.txt.
         percorsosalvataggio += "\" & valore & ".txt"
-        editorfile.ScriviFile(percorsosalvataggio, campo.ottienitesto()) 'Metodo per scrivere un file
+        Try
+            editorfile.ScriviFile(percorsosalvataggio, campo.ottienitesto()) 'Metodo per scrivere un file
+        Catch ex As Exception
+            MostraErrore(ex)
+            Return
+        End Try
 
         testosalvato = campo.ottienitesto()
         Dim messaggio As New garvato.TalteLor(False)
@@ -97,10 +109,17 @@ Friend Class editor
         End If
     End Sub
 
+    Private Sub MostraErrore(ex As Exception)
+        Dim messaggio As New garvato.TalteLor(False)
+        messaggio.Messaggio("Si è verificato un'errore durante il salvataggio: " & ex.Message)
+        messaggio.ShowDialog()
+    End Sub
+
     Private Sub risposta(rispostadom As DialogResult) Handles domanda.rispostadomanda
         If rispostadom = DialogResult.Yes Then
             salva()
-            campo.chiudi()
+            ' The editor closes only once the text is saved; a save given up or failed keeps it.
+            If testosalvato = campo.ottienitesto() Then campo.chiudi()
         ElseIf rispostadom = DialogResult.No Then
             campo.chiudi()
         ElseIf rispostadom = DialogResult.Cancel Then

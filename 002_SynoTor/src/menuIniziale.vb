@@ -73,8 +73,6 @@ Module iniziale
                             domanda = New WGDomanda
                             domanda.avvia("è disponibile un nuovo aggiornamento di SynoTor, vuoi scaricarlo e" &
                                       " installarlo adesso?", False)
-                        Else
-                            avvia()
                         End If
                     End Using
 

@@ -26,7 +26,7 @@ Public Class CLSComuni
         For Each voce As Comune In comuni
             If voce.DenominazioneIta.IndexOf(nome, StringComparison.OrdinalIgnoreCase) >= 0 Then
                 If elencoelementi.Add(voce) Then
-                    elenco.Add(New ComuneElenco() With {.Nome = voce.DenominazioneIta, .Cap = voce.Cap})
+                    elenco.Add(New ComuneElenco() With {.Nome = voce.DenominazioneIta, .Cap = voce.Cap, .CodiceIstat = voce.CodiceIstat})
                 End If
             End If
         Next
@@ -45,8 +45,11 @@ Public Class CLSComuni
         Return Nothing ' Nessun comune trovato per il CAP specificato
     End Function
 
-    Public Function VisualizzaDettaglio(ByVal cap As String) As Comune
-        Return CercaPerCap(cap)
+    ''' <summary>
+    ''' Found by the ISTAT code, as several municipalities can share one postal code.
+    ''' </summary>
+    Public Function VisualizzaDettaglio(ByVal codice As String) As Comune
+        Return LeggiXml().FirstOrDefault(Function(voce) voce.CodiceIstat = codice)
     End Function
 End Class
 Public Class Comune
@@ -72,6 +75,7 @@ End Class
 Public Class ComuneElenco
     Public Property Nome As String
     Public Property Cap As String
+    Public Property CodiceIstat As String
 End Class
 Public Class ComuneComparer
     Implements IEqualityComparer(Of Comune)

@@ -73,7 +73,7 @@ Public Module Server
     End Sub
 
     ''' <summary>
-    ''' The MediaWiki calls: search, page title by id, sections, one section's HTML.
+    ''' The MediaWiki calls: search, page title by id, sections, one section's HTML or the whole page's.
     ''' </summary>
     Private Function Wikipedia(query As NameValueCollection) As JToken
         Dim pagine = JArray.Parse(IO.File.ReadAllText(IO.Path.Combine(dati, "wikipedia.json")))
@@ -94,8 +94,10 @@ Public Module Server
                     {"sections", New JArray(sezioni.Select(Function(s, i) New JObject From {{"line", s("line")}, {"index", (i + 1).ToString()}}))}}}}
             End If
             Dim indice = CInt(query("section")) - 1
-            If indice < 0 OrElse indice >= sezioni.Count Then Return Nothing
-            Return New JObject From {{"parse", New JObject From {{"title", query("page")}, {"text", New JObject From {{"*", sezioni(indice)("html")}}}}}}
+            Dim intera = query("section") Is Nothing
+            If Not intera AndAlso (indice < 0 OrElse indice >= sezioni.Count) Then Return Nothing
+            Dim html = If(intera, String.Concat(sezioni.Select(Function(s) CStr(s("html")))), CStr(sezioni(indice)("html")))
+            Return New JObject From {{"parse", New JObject From {{"title", query("page")}, {"text", New JObject From {{"*", html}}}}}}
         End If
         Return Nothing
     End Function

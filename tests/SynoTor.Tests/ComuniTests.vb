@@ -23,16 +23,16 @@ Public Class ComuniTests
     End Sub
 
     ''' <summary>
-    ''' A name typed in the search that matches nothing is answered with the message.
+    ''' A name typed in the search that matches nothing is answered with the message; of two
+    ''' municipalities with one postal code, the one chosen is shown; with no data file and no
+    ''' download, the error is told.
     ''' </summary>
     <Fact>
-    Public Sub RicercaSenzaRisultatiDiceNessunComuneTrovato()
+    Public Sub RicercaSenzaRisultatiDiceNessunComuneTrovatoEMostraQuelloScelto()
+        ' The search reads the data beside the running program, here the test host.
         Dim dati = Path.Combine(Application.StartupPath, "data", "comuni.xml")
-        Dim copiato = Not File.Exists(dati)
-        If copiato Then
-            Directory.CreateDirectory(Path.GetDirectoryName(dati))
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "comuni.xml"), dati)
-        End If
+        Directory.CreateDirectory(Path.GetDirectoryName(dati))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "comuni.xml"), dati, True)
         Dim uscita As New StringWriter
         Dim console = System.Console.Out
         System.Console.SetOut(uscita)
@@ -42,8 +42,31 @@ Public Class ComuniTests
             Dim ricerca As New MenuComune
         Finally
             System.Console.SetOut(console)
-            If copiato Then File.Delete(dati)
         End Try
         Assert.Contains("Nessun comune trovato. Premere un tasto per continuare", uscita.ToString())
+
+        Dim csv = Path.GetTempFileName()
+        File.WriteAllLines(csv, {
+            "Codice Istat;Denominazione altra;Denominazione;Altra;CAP;Sigla;Provincia;Tipo provincia;Codice regione;Regione;Tipo regione;Ripartizione;Capoluogo;Belfiore;Lat;Lon;Superficie",
+            "001001;Borgo Alto;Borgo Alto;;10010;TO;Torino;Città metropolitana;01;Piemonte;statuto ordinario;Nord-ovest;0;A001;45.1;7.1;10",
+            "001002;Borgo Basso;Borgo Basso;;10010;TO;Torino;Città metropolitana;01;Piemonte;statuto ordinario;Nord-ovest;0;A002;45.2;7.2;12"})
+        Assert.True(New CsvToXmlConverter().ConvertCsvToXml(csv, dati))
+        Tastiera.DopoFinestra(Of garvato.Campi)("type Borgo", "key Return")
+        Dim cerca As New MenuComune
+        Dim elenco = Application.OpenForms.OfType(Of garvato.WGMenuLista)().Last()
+        Tastiera.Apri(elenco, "Borgo Basso")
+        Dim dettagli = Application.OpenForms.OfType(Of garvato.WGMenuLista)().Last()
+        Assert.Contains("Nome: Borgo Basso", Tastiera.Voci(dettagli))
+        dettagli.Close()
+        elenco.Close()
+
+        File.Delete(dati)
+        Dim avvisi = Tastiera.MessaggiDurante(Sub()
+                                                  Dim scaricare As New MenuComune
+                                                  Attendi(Function() Application.OpenForms.OfType(Of garvato.TalteLor)().Any(Function(f) f.Visible))
+                                              End Sub)
+        Assert.StartsWith("Si è verificato un'errore", Assert.Single(avvisi))
+        Assert.False(File.Exists(dati))
+        File.Delete(csv)
     End Sub
 End Class

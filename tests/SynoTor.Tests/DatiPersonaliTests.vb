@@ -18,6 +18,44 @@ Public Class DatiPersonaliTests
         agenda.SegnaPassato(b.Id)
         Assert.Equal("passato", agenda.GetAppuntamentoStato(CInt(b.Id)))
         agenda.EliminaAppuntamento(b.Id)
+
+        ' An appointment is past once its day's end time is: tomorrow's early one is not yet,
+        ' yesterday's late one is.
+        agenda.AggiungiAppuntamento("Sveglia", prova & "C", "00:00", "00:01", "", 0, CLSAgenda.Frequenza.Nessuna, Date.Today.AddDays(1).ToString("dd/MM/yyyy"))
+        agenda.AggiungiAppuntamento("Festa", prova & "D", "23:00", "23:59", "", 0, CLSAgenda.Frequenza.Nessuna, Date.Today.AddDays(-1).ToString("dd/MM/yyyy"))
+        agenda.SegnaPassati(Date.Now.ToString())
+        For Each nome In {"C", "D"}
+            Dim appuntamento = agenda.OttieniAppuntamenti().Single(Function(a) a.Nome = prova & nome)
+            Assert.Equal(If(nome = "C", "futuro", "passato"), appuntamento.Stato)
+            agenda.EliminaAppuntamento(appuntamento.Id)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Modifying a repeating appointment from the agenda's list keeps its repetition.
+    ''' </summary>
+    <Fact>
+    Public Sub ModificaDalMenuTieneLaRipetizione()
+        Dim agenda = CLSAgenda.GetInstance()
+        agenda.AggiungiAppuntamento("Corso", prova, "18:00", "19:00", "palestra", 10, CLSAgenda.Frequenza.Settimanale, "22/12/2026")
+        Dim menu As New MenuAgenda
+        menu.avvia()
+        Tastiera.Apri(Application.OpenForms.OfType(Of garvato.WGMenu)().Last(), "Consultazione appuntamenti")
+        Dim lista = Application.OpenForms.OfType(Of garvato.WGMenuLista)().Last()
+        Tastiera.Sposta(lista, Tastiera.Voci(lista).IndexOf(prova))
+        Tastiera.PremiAlt(lista)
+        Tastiera.Passi(Sub()
+                           Dim campi = Application.OpenForms.OfType(Of garvato.Campi)().Last()
+                           Tastiera.Premi(campi, Keys.Up)
+                           Tastiera.DopoFinestra(Of garvato.TalteLor)("key Return")
+                           Tastiera.Premi(campi, Keys.Enter)
+                       End Sub)
+        Tastiera.Apri(lista, "Modifica appuntamento")
+        Dim modificato = agenda.OttieniAppuntamenti().Single(Function(a) a.Nome = prova)
+        Assert.Equal(CLSAgenda.Frequenza.Settimanale, modificato.Frequenza)
+        agenda.EliminaAppuntamento(modificato.Id)
+        lista.Close()
+        Application.OpenForms.OfType(Of garvato.WGMenu)().Last().Close()
     End Sub
 
     <Fact>

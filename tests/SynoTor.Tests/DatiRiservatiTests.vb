@@ -24,6 +24,18 @@ Public Class DatiRiservatiTests
             Assert.Equal("Carta di credito", elenco.Nome)
             Assert.Equal("4111222233334444", riletti.VisualizzaDato(elenco.Id, "Sicura#2026pw").Valori.Single().t)
             Assert.Null(riletti.ElencoDati("Sbagliata#2026"))
+
+            ' A data file that can't be read is not overwritten by a password change, and the
+            ' password stays the same.
+            Dim dati = Path.Combine(cartella, "dati.xml")
+            File.WriteAllText(dati, "non cifrato")
+            Assert.False(riletti.ModificaPassword("Sicura#2026pw", "Nuova#2027pw"))
+            Assert.Equal("non cifrato", File.ReadAllText(dati))
+            Assert.True(riletti.VerificaPasswordCorretta("Sicura#2026pw"))
+            ' Nor is a data item reported added when the file can't be written.
+            File.Delete(dati)
+            Directory.CreateDirectory(dati)
+            Assert.False(riletti.AggiungiDato(New Dato With {.Nome = "Altro"}, "Sicura#2026pw"))
         Finally
             If Directory.Exists(cartella) Then Directory.Delete(cartella, True)
             If Directory.Exists(copia) Then Directory.Move(copia, cartella)

@@ -3,9 +3,10 @@ Imports garvato
 
 Public Class EditorTests
     ''' <summary>
-    ''' Esc with unsaved text asks the question: Annulla keeps the editor open, si saves through
-    ''' the folder dialog and the name field, then closes the editor. The saved file, opened again
-    ''' and left unchanged, closes without the question.
+    ''' Esc with unsaved text asks the question: Annulla keeps the editor open, and so does si when
+    ''' the folder dialog is left; si saves through the folder dialog and the name field, then
+    ''' closes the editor. The saved file, opened again, says when it can't be saved, and left
+    ''' unchanged closes without the question.
     ''' </summary>
     <Fact>
     Public Sub EscConModificheChiedeESalvaNellaCartellaSceltaESenzaModificheChiude()
@@ -19,6 +20,11 @@ Public Class EditorTests
         Tastiera.Passi(Sub() Rispondi(2))
         Tastiera.Premi(campo, Keys.Escape)
         Assert.True(campo.Visible)
+
+        Tastiera.Passi(Sub() Rispondi(0),
+                       Sub() Tastiera.Premi(Application.OpenForms.OfType(Of WGMenuLista)().Last(), Keys.Escape))
+        Tastiera.Premi(campo, Keys.Escape)
+        Assert.True(Attendi(Function() campo.Visible))
 
         Dim lista As WGMenuLista = Nothing
         Tastiera.Passi(Sub() Rispondi(0),
@@ -45,6 +51,16 @@ Public Class EditorTests
         Dim lettura As New editor
         lettura.avvia(salvato)
         Dim riaperto = Application.OpenForms.OfType(Of WGCampo)().Last()
+        File.Delete(salvato)
+        Directory.CreateDirectory(salvato)
+        ' The name field of the save is disposed once its window loop has ended; its keyboard
+        ' hook goes with it and no longer holds Alt back.
+        Attendi(Function() False, 500)
+        Assert.Empty(Tastiera.MessaggiDurante(Sub() Tastiera.Xdotool("key alt")))
+        Assert.True(Attendi(Function() riaperto.Controls.OfType(Of ListBox)().Any(Function(opzioni) opzioni.Visible)))
+        Dim avvisi = Tastiera.MessaggiDurante(Sub() Tastiera.Premi(riaperto, Keys.Enter))
+        Assert.StartsWith("Si è verificato un'errore durante il salvataggio", Assert.Single(avvisi))
+        Directory.Delete(salvato)
         Tastiera.Passi(Sub()
                            domandata = Application.OpenForms.OfType(Of WGMenuId)().Any(Function(menu) menu.Visible)
                            If domandata Then Rispondi(1)
@@ -53,7 +69,6 @@ Public Class EditorTests
         Assert.True(Attendi(Function() domandata.HasValue))
         Assert.False(domandata.Value)
         Assert.True(Attendi(Function() riaperto.IsDisposed OrElse Not riaperto.Visible))
-        File.Delete(salvato)
     End Sub
 
     ''' <summary>

@@ -64,7 +64,8 @@ Public Class FileSystemTests
 
     ''' <summary>
     ''' Back at the drive list and in again, the options are still there: Rinomina keeps the
-    ''' extension, Crea nuova cartella makes the folder, Elimina deletes it after the question.
+    ''' extension, Crea nuova cartella makes the folder, Elimina deletes it after the question, and
+    ''' a later Elimina deletes only what it is given.
     ''' </summary>
     <Fact>
     Public Sub RinominaCreaCartellaEdEliminaDopoIlRitornoAlleRisorse()
@@ -83,6 +84,14 @@ Public Class FileSystemTests
         Opzione(lista, "Elimina")
         Assert.True(Attendi(Function() Not Directory.Exists(Path.Combine(cartella, "nuova"))))
         Assert.True(Attendi(Function() Tastiera.Voci(lista).SequenceEqual({"nuovo.txt"})))
+        Opzione(lista, "Crea nuova cartella")
+        Scrivi("nuova")
+        Assert.True(Attendi(Function() Tastiera.Voci(lista).SequenceEqual({"nuova", "nuovo.txt"})))
+        Tastiera.Sposta(lista, 1)
+        Tastiera.Passi(Sub() Tastiera.Apri(Application.OpenForms.OfType(Of garvato.WGMenuId)().Last(), "si"))
+        Opzione(lista, "Elimina")
+        Assert.True(Attendi(Function() Tastiera.Voci(lista).SequenceEqual({"nuova"})))
+        Assert.True(Directory.Exists(Path.Combine(cartella, "nuova")))
         lista.Close()
         Directory.Delete(cartella, True)
     End Sub

@@ -21,6 +21,42 @@ Public Class WebTests
         Assert.Equal(1, nonTrovate)
         Assert.Equal({"Storia", "Architettura"}, api.GetPageSections("1001").Select(Function(s) s.Title))
         Assert.Equal("L'anfiteatro è una struttura ellittica in travertino, tufo e laterizio.", api.GetSectionText("1001", "2"))
+        ' Sentences and paragraphs keep their line breaks, and the whole page is read as well.
+        Dim paragrafo = "Il Colosseo, chiamato anche Anfiteatro Flavio, fu costruito a Roma nel I secolo." & Environment.NewLine & Environment.NewLine & "Fu inaugurato nell'anno 80 dall'imperatore Tito."
+        Assert.Equal(paragrafo, api.GetSectionText("1001", "1"))
+        Dim pagina = api.GetPageContent("1001")
+        Assert.StartsWith(paragrafo, pagina)
+        Assert.EndsWith("laterizio.", pagina)
+    End Sub
+
+    ''' <summary>
+    ''' With the connection there and the installation up to date, the start shows the main menu
+    ''' once, and Esc ends it.
+    ''' </summary>
+    <Fact>
+    Public Sub AvvioAggiornatoMostraIlMenuUnaVolta()
+        Dim offerta = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dati", "aggiornamenti", "garvato.dll")
+        IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "garvato.dll"), offerta, True)
+        IO.File.SetLastWriteTime(offerta, New Date(2020, 1, 1))
+        Environment.SetEnvironmentVariable("SYNOTOR_PING", "127.0.0.1")
+        Environment.SetEnvironmentVariable("SYNOTOR_AGGIORNAMENTI", $"http://127.0.0.1:{porta}/aggiornamenti/")
+        Dim uscita As New IO.StringWriter
+        Dim console = System.Console.Out
+        System.Console.SetOut(uscita)
+        ' As in the reminder test, the checks the start begins are kept out of the test's context.
+        WindowsFormsSynchronizationContext.AutoInstall = False
+        Dim contesto = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+        Tastiera.DopoFinestra(Of garvato.WGMenu)("key Escape")
+        Try
+            Dim avvio As New iniziale.menuiniziale
+        Finally
+            Threading.SynchronizationContext.SetSynchronizationContext(contesto)
+            WindowsFormsSynchronizationContext.AutoInstall = True
+            System.Console.SetOut(console)
+            IO.File.Delete(offerta)
+        End Try
+        Assert.Equal(1, uscita.ToString().Split({Environment.NewLine}, StringSplitOptions.None).Count(Function(riga) riga = "Menù iniziale"))
     End Sub
 
     <Fact>
