@@ -686,7 +686,7 @@ Public Class WGCampo
             Using currentModule As ProcessModule = currentProcess.MainModule
                 ' Thread id 0 makes the low-level hook system-wide, so key presses meant for other
                 ' applications also pass through HookCallback while this form exists; it acts only
-                ' while the form is shown.
+                ' while the form is the active one.
                 Return SetWindowsHookEx(WH_KEYBOARD_LL, proc, GetModuleHandle(currentModule.ModuleName), 0)
             End Using
         End Using
@@ -698,10 +698,9 @@ Public Class WGCampo
         Dim vkCode As Integer = Marshal.ReadInt32(lParam)
         Dim key As Keys = CType(vkCode, Keys)
         ' wParam is not checked, so a Left Alt key-down and its key-up each call apriopzioni. The
-        ' MenuOpzioniAperto guard turns the second call into a no-op. Only a shown field answers:
-        ' it hides itself whenever another window takes the focus, so Left Alt pressed there is
-        ' left to that window.
-        If key = Keys.LMenu AndAlso Me.Visible Then
+        ' MenuOpzioniAperto guard turns the second call into a no-op. Only the active window
+        ' answers, so Left Alt pressed in another one is left to it.
+        If key = Keys.LMenu AndAlso Form.ActiveForm Is Me Then
             apriopzioni()
         End If
         ' The key is always passed on, so the focused window still receives Left Alt and other

@@ -46,16 +46,20 @@ Public Class TastieraTests
         Assert.True(Attendi(Function() chiusi))
         Assert.Equal("a" & vbLf & "b", testo.Text)
 
-        ' While another window has the focus the field is hidden, and Left Alt there leaves its
-        ' options closed.
-        Dim sopra As New TalteLor(False)
-        sopra.Messaggio("sopra")
-        sopra.Show()
-        Assert.True(Attendi(Function() Not campo.Visible))
+        ' Left Alt pressed in another window, here the search's, leaves the field's options closed.
         Tastiera.Xdotool("key alt")
+        Assert.True(Attendi(Function() campo.Controls.OfType(Of ListBox)().Any(Function(l) l.Visible)))
+        Dim voci = campo.Controls.OfType(Of ListBox)().Single(Function(l) l.Visible)
+        voci.SelectedIndex = voci.Items.IndexOf("Ricerca")
+        Dim ricerca As Campi = Nothing
+        Tastiera.Passi(Sub()
+                           ricerca = Application.OpenForms.OfType(Of Campi)().Last()
+                           Tastiera.MessaggiDurante(Sub() Tastiera.Xdotool("key alt"))
+                           Tastiera.Premi(ricerca, Keys.Escape)
+                       End Sub)
+        Tastiera.Premi(campo, Keys.Enter)
+        Assert.True(Attendi(Function() ricerca IsNot Nothing AndAlso ricerca.IsDisposed AndAlso campo.Visible))
         Attendi(Function() False, 500)
-        sopra.Close()
-        Assert.True(Attendi(Function() campo.Visible))
         Assert.Empty(campo.Controls.OfType(Of ListBox)().Where(Function(l) l.Visible))
         campo.chiudi()
     End Sub
