@@ -128,6 +128,7 @@ Imports System.Runtime.InteropServices
     ''' </summary>
     Sub New()
         Try
+            ' Not docked: AvviaSincrono places the list below the title.
             menuvoci.Dock = DockStyle.None
             Me.Controls.Add(menuvoci)
             Me.Controls.Add(titololb)

@@ -78,7 +78,8 @@ Friend Class editor
     End Sub
     Private Sub chiudicampi()
         Dim valore As String = campi.RecuperaValore("v.filename")
-        ' The name form goes with its keyboard hook, which would hold Tab and Alt back.
+        ' The name form is disposed, and its keyboard hook with it, which would otherwise go on
+        ' holding Tab and Alt back in the editor.
         campi.Dispose()
         ' For example, folder C:\Docs and name note give C:\Docs\note.txt.
         percorsosalvataggio += "\" & valore & ".txt"
