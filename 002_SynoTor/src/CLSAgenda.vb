@@ -33,7 +33,8 @@ Class CLSAgenda
         Try
             ' A missing file gives an empty "agenda" root that exists only in memory until the
             ' first Salva. Any other load error shows a dialog, and the constructor ignores the
-            ' False.
+            ' False; a file that is not valid XML also gives the empty root, which the first Salva
+            ' writes over it.
             doc.Load(filename)
             Return True
         Catch ex As FileNotFoundException
@@ -47,6 +48,10 @@ Class CLSAgenda
             ' The dialog shows the stack trace followed by the message, with no separator.
             wg.Messaggio("Si è verificato un'errore: " & ex.StackTrace & ex.Message)
             wg.ShowDialog()
+            If TypeOf ex Is XmlException Then
+                doc.RemoveAll()
+                doc.AppendChild(doc.CreateElement("agenda"))
+            End If
             Return False
         End Try
     End Function
