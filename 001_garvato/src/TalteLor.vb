@@ -117,14 +117,13 @@ Public Class TalteLor
         MyBase.OnLoad(e)
         ' Imposta il titolo della finestra
         Me.Text = "SynoTor"
-        ' Reading Handle creates the window if needed. The mask &HFFF7FFFF is the complement of
-        ' WS_SYSMENU (&H80000), so only the system menu bit is cleared and every other style bit
-        ' is kept.
+        ' Reading Handle creates the window if needed. Only the system menu bit is cleared and
+        ' every other style bit is kept.
         Dim handle As IntPtr = Me.Handle
         ' Recupera lo stile corrente della finestra
         Dim style As Integer = GetWindowLong(handle, GWL_STYLE)
         ' Modifica lo stile per rimuovere il menu di sistema
-        SetWindowLong(handle, GWL_STYLE, style And &HFFF7FFFF)
+        SetWindowLong(handle, GWL_STYLE, style And Not WS_SYSMENU)
         ' Imposta la finestra in modalità massimizzata
         ShowWindow(handle, SW_MAXIMIZE)
     End Sub
@@ -245,9 +244,9 @@ Public Class TalteLor
     Private Sub AggiornaAltezzaListBox(ByVal listBox As ListBox)
         Try
             Dim itemHeight As Integer = listBox.ItemHeight ' Altezza di una riga
-            Dim marginMargin As Integer = listBox.Height - listBox.ClientSize.Height + 2 ' Margine per evitare tagli
+            Dim margine As Integer = listBox.Height - listBox.ClientSize.Height + 2 ' Margine per evitare tagli
             ' Imposta l'altezza della ListBox in base al numero di elementi
-            listBox.Height = CInt(listBox.Items.Count * itemHeight + marginMargin)
+            listBox.Height = listBox.Items.Count * itemHeight + margine
 
         Catch ex As Exception
             If Debugger.IsAttached = True Then
@@ -266,8 +265,6 @@ Public Class TalteLor
 
     Private Sub apriopzioni()
         Try
-            ' Inizializza la sintesi vocale
-            Dim lettura As sintesivocale = sintesivocale.GetInstance()
             ' MenuOpzioniAperto keeps a second Alt from reopening the menu; it is cleared only by
             ' Enter or Escape.
             If MenuOpzioniAperto = True Then
