@@ -7,13 +7,13 @@ Imports System.Threading
 Partial Class Menu
     Inherits UserControl
 
-    Private utiliti As WGFormUtils = WGFormUtils.GetInstance()
+    Private formdati As WGFormUtils = WGFormUtils.GetInstance()
     Dim WriteLog As New Logger
 
     ''' <summary>
     ''' Keyed by item text, so two entries cannot share a label.
     ''' </summary>
-    Private optionEventsEventi As New Dictionary(Of String, EventHandler)() ' Dizionario {nome: valore_evento}
+    Private eventiVoci As New Dictionary(Of String, EventHandler)() ' Dizionario {nome: valore_evento}
     Private menuOpzioniAperto As Boolean = False '   Stato del menu prinicpale 
     Private posizioneCursor As Integer = 0 ' Per tenere traccia della posizione del cursore
 
@@ -80,8 +80,8 @@ Partial Class Menu
 
             ' Another control sets this flag when it has already handled Escape. The flag is
             ' cleared, so the menu stays open for that one press and the next Escape closes it.
-            If utiliti.escpremutoaltrocontrollo = True Then
-                utiliti.escpremutoaltrocontrollo = False
+            If formdati.escpremutoaltrocontrollo = True Then
+                formdati.escpremutoaltrocontrollo = False
             Else
                 ' Gestione del tasto Escape
                 HandleEscapeKey()
@@ -115,9 +115,9 @@ Partial Class Menu
             selectedOption = Menuvoci.SelectedItem.ToString()
             ' The key is the item text, matching what aggiungi stored. An entry with no handler
             ' does nothing.
-            If optionEventsEventi.ContainsKey(selectedOption) Then
+            If eventiVoci.ContainsKey(selectedOption) Then
                 ' Esegui l'evento associato
-                optionEventsEventi(selectedOption).Invoke(Nothing, EventArgs.Empty)
+                eventiVoci(selectedOption).Invoke(Nothing, EventArgs.Empty)
             End If
         End If
 
@@ -160,7 +160,7 @@ Partial Class Menu
                     Menuvoci.Items.Add(testoVoce)
 
                     ' Aggiungi l'evento al dizionario
-                    optionEventsEventi(testoVoce) = evento
+                    eventiVoci(testoVoce) = evento
 
                     ' Chiamata al metodo che regola l'altezza del ListBox in base ai contenuti
                     AggiornaAltezzaListBox(Menuvoci)

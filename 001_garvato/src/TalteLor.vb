@@ -139,7 +139,7 @@ Public Class TalteLor
     Dim WriteLog As New Logger
     Dim lettura As sintesivocale = sintesivocale.GetInstance()
     Dim WithEvents menuopzioni As New MenuObject
-    Dim optionEventsOpzioni As New Dictionary(Of String, EventHandler)
+    Dim eventiOpzioni As New Dictionary(Of String, EventHandler)
     Dim MenuOpzioniAperto As Boolean = False
     Dim ultimoelementoopzioni As String
     Private messaggiotesto As String
@@ -197,7 +197,7 @@ Public Class TalteLor
             menuopzioni.Items.Add(testoVoce)
             ' Items.Add appends a duplicate text as a new row, but this assignment replaces the
             ' earlier handler, so both rows run the last one.
-            optionEventsOpzioni(testoVoce) = evento
+            eventiOpzioni(testoVoce) = evento
             AggiornaAltezzaListBox(menuopzioni)
         Catch ex As Exception
             If Debugger.IsAttached = True Then
@@ -406,8 +406,8 @@ Public Class TalteLor
                         Dim testoselezionatomenuopzioni As String = menuopzioni.SelectedItem.ToString()
                         ' Handlers are looked up by the visible item text; a text not registered
                         ' through aggiungiopzione runs nothing.
-                        If optionEventsOpzioni.ContainsKey(testoselezionatomenuopzioni) Then
-                            optionEventsOpzioni(testoselezionatomenuopzioni).Invoke(Me, EventArgs.Empty)
+                        If eventiOpzioni.ContainsKey(testoselezionatomenuopzioni) Then
+                            eventiOpzioni(testoselezionatomenuopzioni).Invoke(Me, EventArgs.Empty)
                         End If
                         MenuOpzioniAperto = False
                         menuopzioni.Visible = False

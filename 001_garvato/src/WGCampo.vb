@@ -6,7 +6,7 @@ Public Class WGCampo
     Private formdati As WGFormUtils = WGFormUtils.GetInstance()
     Private WithEvents controlloTimer As New Timers.Timer(5)
     Private WithEvents campi As Campi
-    Private optionEventsOpzioni As New Dictionary(Of String, EventHandler)()
+    Private eventiOpzioni As New Dictionary(Of String, EventHandler)()
     Private MenuOpzioniAperto As Boolean = False
     Private ultimoelementoopzioni As String
     Private titolo As String
@@ -111,7 +111,7 @@ Public Class WGCampo
             menuopzioni.Items.Add(testoVoce)
             ' Adding an existing text again adds a second list row but replaces the handler for
             ' both rows.
-            optionEventsOpzioni(testoVoce) = evento
+            eventiOpzioni(testoVoce) = evento
             AggiornaAltezzaListBox(menuopzioni)
         Catch ex As Exception
 
@@ -734,10 +734,10 @@ Public Class WGCampo
                 ' Cut, copy and select therefore act on campo, and the item set by inizializza is
                 ' still selected.
                 Dim itemSelezionato As String = menuopzioni.SelectedItem.ToString()
-                If optionEventsOpzioni.ContainsKey(itemSelezionato) Then
+                If eventiOpzioni.ContainsKey(itemSelezionato) Then
                     ' Handlers are looked up by item text. When two entries have the same text,
                     ' both list rows run the handler that was registered last.
-                    optionEventsOpzioni(itemSelezionato).Invoke(Me, EventArgs.Empty)
+                    eventiOpzioni(itemSelezionato).Invoke(Me, EventArgs.Empty)
 
                 End If
 

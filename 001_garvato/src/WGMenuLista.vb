@@ -22,7 +22,7 @@ Public Class WGMenuLista
     Private WithEvents lista As New WGLista
     Private WithEvents menuopzioni As New MenuObject
     Private titololb As New Label
-    Private optionEventsOpzioni As New Dictionary(Of String, EventHandler)
+    Private eventiOpzioni As New Dictionary(Of String, EventHandler)
     Private MenuOpzioniAperto As Boolean = False
     Private multiselezione As Boolean = False
     ''' <summary>
@@ -78,8 +78,8 @@ Public Class WGMenuLista
         If Me.InvokeRequired Then
             Me.Invoke(New MethodInvoker(Sub() aggiungiopzione(testo, evento)))
         Else
-            If Not optionEventsOpzioni.ContainsKey(testo) Then menuopzioni.Items.Add(testo)
-            optionEventsOpzioni(testo) = evento
+            If Not eventiOpzioni.ContainsKey(testo) Then menuopzioni.Items.Add(testo)
+            eventiOpzioni(testo) = evento
         End If
     End Sub
 
@@ -88,7 +88,7 @@ Public Class WGMenuLista
             Me.Invoke(New MethodInvoker(AddressOf opzionipulisci))
         Else
             menuopzioni.Items.Clear()
-            optionEventsOpzioni.Clear()
+            eventiOpzioni.Clear()
         End If
     End Sub
 
@@ -216,7 +216,7 @@ Public Class WGMenuLista
                 If MenuOpzioniAperto Then
                     Dim testo As String = menuopzioni.SelectedItem.ToString()
                     chiudiopzioni()
-                    optionEventsOpzioni(testo).Invoke(Me, EventArgs.Empty)
+                    eventiOpzioni(testo).Invoke(Me, EventArgs.Empty)
                 ElseIf inviononconsentito Then
                 ElseIf marcati.Count > 0 Then
                     RaiseEvent ElementiSelezionati(ottienielementi())
