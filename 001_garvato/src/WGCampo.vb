@@ -293,7 +293,7 @@ Public Class WGCampo
         End Try
     End Sub
 
-    Private Sub WGFormCampi_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub WGCampo_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Try
             If Me.DesignMode Then
@@ -880,12 +880,12 @@ Public Class WGCampo
                 Me.Invoke(New Action(AddressOf VerificaEPortaInFocus))
             Else
                 ' Recupera le finestre aperte
-                Dim finestraTaskBar = Application.OpenForms
-                If finestraTaskBar.Count > 0 AndAlso Not Me.IsDisposed AndAlso Me.IsHandleCreated Then
+                Dim finestreAperte = Application.OpenForms
+                If finestreAperte.Count > 0 AndAlso Not Me.IsDisposed AndAlso Me.IsHandleCreated Then
                     ' The form takes the focus back only when it is the last entry in
                     ' Application.OpenForms. While a message box or another form opened later is
                     ' still open, the timer keeps running and does nothing.
-                    If finestraTaskBar(finestraTaskBar.Count - 1) Is Me AndAlso Not Me.Focused Then
+                    If finestreAperte(finestreAperte.Count - 1) Is Me AndAlso Not Me.Focused Then
                         ' WGCampo più recente, portarlo in focus se non lo è ancora
                         Me.Show() ' Assicurati che il WGCampo sia visibile
                         Me.Focus()

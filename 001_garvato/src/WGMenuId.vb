@@ -226,9 +226,9 @@ Imports System.Runtime.InteropServices
 
     End Sub
 
-    Private Sub load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+    Private Sub WGMenuId_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         If Me.InvokeRequired Then
-            Me.Invoke(New MethodInvoker(Sub() load(sender, e)))
+            Me.Invoke(New MethodInvoker(Sub() WGMenuId_Load(sender, e)))
         Else
             Try
                 ' In VB an unset (Nothing) title also equals "", so showing the form without
