@@ -7,7 +7,7 @@ Public Class WGFileDialog
 
 
     Private percorso As String
-    Private menusink As New WGMenuId
+    Private menucartella As New WGMenuId
     Private lista As New WGMenuLista()
     Private currentDirectory As String
     Private fileecartelle As New List(Of String)()
@@ -372,15 +372,15 @@ Public Class WGFileDialog
 
                 ' A new menu is built on each folder pick; scelta disposes it once a choice
                 ' arrives, and one left over from before is disposed here.
-                menusink.Dispose()
-                menusink = New WGMenuId
-                AddHandler menusink.sceltaeseguita, AddressOf scelta
-                menusink.AggiungiVoce("Vai alla cartella " + currentDirectory, "v.cartellasuc")
-                menusink.AggiungiVoce("Seleziona la cartella" + currentDirectory, "v.selezionacartella")
+                menucartella.Dispose()
+                menucartella = New WGMenuId
+                AddHandler menucartella.sceltaeseguita, AddressOf scelta
+                menucartella.AggiungiVoce("Vai alla cartella " + currentDirectory, "v.cartellasuc")
+                menucartella.AggiungiVoce("Seleziona la cartella" + currentDirectory, "v.selezionacartella")
 
                 ' Runs synchronously; the chosen id comes back through scelta before this call
                 ' returns.
-                menusink.AvviaSincrono("Menu cosa fare")
+                menucartella.AvviaSincrono("Menu cosa fare")
 
 
             Else
@@ -575,7 +575,7 @@ Public Class WGFileDialog
 
 
     Private Sub scelta(id As String)
-        menusink.Dispose()
+        menucartella.Dispose()
         ' The ids must match those given to AggiungiVoce in CartellaSuccessiva; any other id is
         ' ignored.
         If id = "v.cartellasuc" Then
