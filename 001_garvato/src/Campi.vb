@@ -269,15 +269,15 @@ Public Class Campi
     Public Function RecuperaValore(id As String) As String
         ' An unknown id gives an empty string, the same as an empty field.
         If textBoxIDs.ContainsKey(id) Then
-            Dim Text As TextBox = textBoxIDs(id)
-            If Text.UseSystemPasswordChar OrElse Text.PasswordChar <> Nothing Then
-                Text.UseSystemPasswordChar = False
-                Dim test As String = Text.Text
-                Text.UseSystemPasswordChar = True
+            Dim campo As TextBox = textBoxIDs(id)
+            If campo.UseSystemPasswordChar OrElse campo.PasswordChar <> Nothing Then
+                campo.UseSystemPasswordChar = False
+                Dim valore As String = campo.Text
+                campo.UseSystemPasswordChar = True
 
-                Return test
+                Return valore
             Else
-                Return Text.Text
+                Return campo.Text
             End If
         Else
             Return String.Empty
