@@ -36,8 +36,6 @@ Partial Class Menu
         Try
             Me.Dock = DockStyle.Fill ' Impostiamo il Dock su DockStyle.Fill
 
-            Dim sintesi As sintesivocale = sintesivocale.GetInstance()
-
             Menuvoci.Dock = DockStyle.Fill ' Fa espandere la lista anche in altezza
             AddHandler Menuvoci.SelectedIndexChanged, AddressOf menuvoci_SelectedIndexChanged ' Associa il gestore dell'evento al ListBox
 
@@ -193,7 +191,6 @@ Partial Class Menu
                 If Menuvoci.Items.Count > 0 Then
                     ' A list that has items but no selection keeps the last position.
                     If Menuvoci.SelectedItem Is Nothing Then Return
-                    Dim selectedOption = Menuvoci.SelectedItem.ToString()
                     ' Salvo la posizione per ripristinarla successivamente
                     ultimoelemento = Menuvoci.SelectedIndex
                 Else

@@ -71,10 +71,9 @@ Public Class WGCampo
             Me.Text = "SynoTor"
             If Me.DesignMode Then
             Else
-                Dim voce As sintesivocale = sintesivocale.GetInstance()
                 ' An empty title ends the application when the screen reader is running. Load ends
                 ' it anyway whenever titolo is empty.
-                If voce.nvdarunning Then
+                If lettura.nvdarunning Then
                     If titolo = "" Then
                         Dim mes As New TalteLor(False)
                         mes.Messaggio("Si è verificato un'errore imprevisto")
@@ -163,8 +162,6 @@ Public Class WGCampo
     End Sub
     Private Sub apriopzioni()
         Try
-            Dim voce As sintesivocale = sintesivocale.GetInstance()
-
             ' Mostra il menuopzioni SOLO se non è già aperto
             If MenuOpzioniAperto Then
                 Exit Sub
@@ -176,19 +173,19 @@ Public Class WGCampo
                 campo.Visible = False
                 ' campo and the menu are enabled or disabled only when the screen reader is not
                 ' running. Otherwise they are only shown or hidden.
-                If voce.nvdarunning() Then
+                If lettura.nvdarunning() Then
                 Else
                     campo.Enabled = False
                 End If
                 LBTitolo.Text = "Menù opzioni " & titolo
-                If voce.nvdarunning Then
+                If lettura.nvdarunning Then
                     menuopzioni.AccessibleName = "Menù opzioni " & titolo
                     menuopzioni.AccessibleRole = AccessibleRole.Default
                 Else
                     menuopzioni.AccessibleRole = AccessibleRole.None
                 End If
                 menuopzioni.Visible = True
-                If voce.nvdarunning Then
+                If lettura.nvdarunning Then
                 Else
                     menuopzioni.Enabled = True
                 End If

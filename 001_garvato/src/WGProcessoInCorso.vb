@@ -136,9 +136,6 @@ Partial Public Class WGProcessoInCorso
             ' A negative nCode must go straight to CallNextHookEx without processing; only
             ' key-down is handled, so a press speaks once, not again on release.
             If nCode >= 0 AndAlso wParam = CType(WM_KEYDOWN, IntPtr) Then
-                Dim PremiTasto = Marshal.ReadInt32(lParam)
-                Dim tasto As Keys = CType(PremiTasto, Keys)
-
                 lettura.LeggiTesto(messaggio)
             End If
 
