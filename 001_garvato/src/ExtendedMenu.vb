@@ -206,7 +206,7 @@ Friend Class MenuObject
 
             ElseIf e.KeyChar = "("c Then
                 e.Handled = True
-                If Me.TopIndex = Me.Items.Count - Me.Items.Count Then
+                If Me.TopIndex = 0 Then
                     Me.SelectedIndex = 0
                 End If
             End If
@@ -632,14 +632,14 @@ Friend Class nvda
                 End If
                 Return processId
             End If
-            Return CUInt(0)
+            Return 0
 
         Catch ex As Exception
             If Debugger.IsAttached Then
                 Throw
             End If
             WriteLog.ScriviLog(ex.Message() & ex.StackTrace())
-            Return CUInt(0)
+            Return 0
         End Try
 
     End Function

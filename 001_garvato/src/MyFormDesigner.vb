@@ -23,7 +23,7 @@ Friend Class MyFormDesigner
         Try
             ' Keys are copied into a list first, because removing entries while enumerating the
             ' dictionary's own Keys would throw.
-            Dim propsToRemove As New List(Of String)(CType(properties.Keys, IEnumerable).Cast(Of String)())
+            Dim propsToRemove As New List(Of String)(properties.Keys.Cast(Of String)())
 
             For Each stringa As String In propsToRemove
                 properties.Remove(stringa)

@@ -96,13 +96,13 @@ Public Class sintesivocale
         End Try
     End Sub
     Public Function nvdarunning() As Boolean
-        Dim A As Boolean
+        Dim attivo As Boolean
         Try
-            A = speak.IsNvdaRunning()
+            attivo = speak.IsNvdaRunning()
         Catch ex As Exception
-            A = False
+            attivo = False
         End Try
-        Return A
+        Return attivo
     End Function
 
 End Class
