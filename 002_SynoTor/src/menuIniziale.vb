@@ -51,8 +51,7 @@ Module iniziale
         Sub New()
             preavvisi = New PreavvisoManager()
             Dim conn As New connessione
-            Dim r = conn.VerificaConnessione
-            If r = True Then
+            If conn.VerificaConnessione = True Then
                 Dim appPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "garvato.dll")
                 Dim dllurl As String = If(Environment.GetEnvironmentVariable("SYNOTOR_AGGIORNAMENTI"), "https://downloads.example/app/") & "garvato.dll"
                 Dim updaterPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WGUpdater.exe")
@@ -66,10 +65,10 @@ Module iniziale
                             Throw New WebException("Errore sul server, riprovare più tardi.")
                         End If
 
-                        Dim serveretag As DateTime = response.LastModified
-                        Dim localetag As DateTime = IO.File.GetLastWriteTime(appPath)
+                        Dim dataserver As DateTime = response.LastModified
+                        Dim datalocale As DateTime = IO.File.GetLastWriteTime(appPath)
 
-                        If serveretag > localetag Then
+                        If dataserver > datalocale Then
                             domanda = New WGDomanda
                             domanda.avvia("è disponibile un nuovo aggiornamento di SynoTor, vuoi scaricarlo e" &
                                       " installarlo adesso?", False)
@@ -83,10 +82,10 @@ Module iniziale
                             Throw New WebException("Errore sul server, riprovare più tardi.")
                         End If
 
-                        Dim serveretag As DateTime = response.LastModified
-                        Dim localetag As DateTime = IO.File.GetLastWriteTime(updaterPath)
+                        Dim dataserver As DateTime = response.LastModified
+                        Dim datalocale As DateTime = IO.File.GetLastWriteTime(updaterPath)
 
-                        If serveretag > localetag Then
+                        If dataserver > datalocale Then
                             Using client As New WebClient()
                                 client.DownloadFile(updaterurl, updaterPath)
                             End Using
@@ -133,11 +132,11 @@ Module iniziale
             Dim _menucomuni As New MenuComune()
         End Sub
         Private Sub organizer()
-            Dim winapp As New garvato.WGMenu
-            winapp.aggiungi("Agenda", AddressOf agenda)
-            winapp.aggiungi("note", AddressOf note)
-            winapp.aggiungi("Dati riservati", AddressOf riservato)
-            winapp.avvia("Menù dati personali")
+            Dim menudatipersonali As New garvato.WGMenu
+            menudatipersonali.aggiungi("Agenda", AddressOf agenda)
+            menudatipersonali.aggiungi("note", AddressOf note)
+            menudatipersonali.aggiungi("Dati riservati", AddressOf riservato)
+            menudatipersonali.avvia("Menù dati personali")
 
         End Sub
         Private Sub riservato()
