@@ -9,7 +9,7 @@ Friend Class FileManager
 
     Private WriteLog As New Logger
     Private elementi As New List(Of String)
-    Private id As String
+    Private percorsorinomina As String
     Private elimina As Boolean = False
     Private processoterminato As Boolean = False
 
@@ -297,19 +297,19 @@ Friend Class FileManager
         AddHandler player.chiudiplayer, AddressOf playerchiuso
         ricaricadirectory = currentDirectory
         Dim estensioniSupportate() As String = {".mp3", ".mp4", ".wav", ".wma"}
-        For Each media1 In items
+        For Each elemento In items
             ' For a folder, only its top-level files are loaded, not those in subfolders.
             ' Extensions are compared in lower case, so ".MP3" matches ".mp3".
-            If Directory.Exists(media1) Then
-                Dim allFiles As String() = Directory.GetFiles(media1)
+            If Directory.Exists(elemento) Then
+                Dim allFiles As String() = Directory.GetFiles(elemento)
                 For Each filePath As String In allFiles
                     If estensioniSupportate.Contains(Path.GetExtension(filePath).ToLower()) Then
                         player.CaricaElemento(filePath, WGMediaPlayer.ElementType.Files)
                     End If
                 Next
-            ElseIf File.Exists(media1) Then
-                If estensioniSupportate.Contains(Path.GetExtension(media1).ToLower()) Then
-                    player.CaricaElemento(media1, WGMediaPlayer.ElementType.Files)
+            ElseIf File.Exists(elemento) Then
+                If estensioniSupportate.Contains(Path.GetExtension(elemento).ToLower()) Then
+                    player.CaricaElemento(elemento, WGMediaPlayer.ElementType.Files)
                 End If
             End If
         Next
@@ -384,9 +384,9 @@ Friend Class FileManager
                         Dim editor As New SynoTor.editor
                         editor.avvia(selectedPath, "")
                     Case Else
-                        Dim talteloro As New TalteLor(False)
-                        talteloro.Messaggio("Tipo di file non supportato")
-                        talteloro.ShowDialog()
+                        Dim messaggio As New TalteLor(False)
+                        messaggio.Messaggio("Tipo di file non supportato")
+                        messaggio.ShowDialog()
                 End Select
             End If
         End If
@@ -419,9 +419,9 @@ Friend Class FileManager
                 Return False
             End If
         Catch ex As FileNotFoundException
-            Dim talteloro As New TalteLor(False)
-            talteloro.Messaggio("Il file o la cartella non è stato trovato")
-            talteloro.ShowDialog()
+            Dim messaggio As New TalteLor(False)
+            messaggio.Messaggio("Il file o la cartella non è stato trovato")
+            messaggio.ShowDialog()
             Return False
         End Try
     End Function
@@ -584,7 +584,7 @@ Friend Class FileManager
         End If
         AddHandler campo.chiusura, AddressOf campo_chiuso
         ' The path is kept here because campo_chiuso reads it after the dialog closes.
-        id = selectedPath
+        percorsorinomina = selectedPath
         campo.avvia()
     End Sub
 
@@ -608,10 +608,10 @@ Friend Class FileManager
             campo.chiudi()
         Else
             campo.chiudi()
-            If Directory.Exists(id) Then
-                RinominaCartella(id, nomenuovo)
+            If Directory.Exists(percorsorinomina) Then
+                RinominaCartella(percorsorinomina, nomenuovo)
             Else
-                RinominaFile(id, nomenuovo)
+                RinominaFile(percorsorinomina, nomenuovo)
             End If
             CaricaDirectory(currentDirectory)
         End If

@@ -7,7 +7,7 @@ Public Class MenuRiservato
     Dim singolodato As Dato
     Dim nomi As List(Of modificadato)
     Dim nome, password As String
-    Dim indice, indice2 As Integer
+    Dim indice, iddatovalori As Integer
     Dim menulista As garvato.WGMenuLista
     Dim datiriservati As CLSDati
     Dim menu As garvato.WGMenu
@@ -273,8 +273,8 @@ Public Class MenuRiservato
     End Sub
     Private Sub modificavalori()
         Dim indicedato As Integer = Int(menulista.OttieniElemento)
-        ' The data Id goes in indice2 because indice is reused below as the field counter.
-        indice2 = indicedato
+        ' The data Id goes in iddatovalori because indice is reused below as the field counter.
+        iddatovalori = indicedato
         Dim dato As New Dato
         dato = datiriservati.VisualizzaDato(indicedato, password)
         campi = New garvato.Campi
@@ -321,7 +321,7 @@ Public Class MenuRiservato
             i = i + 1
             v = Nothing
         End While
-        Dim risultato As Boolean = datiriservati.ModificaDato(indice2, dato, password)
+        Dim risultato As Boolean = datiriservati.ModificaDato(iddatovalori, dato, password)
         If risultato Then
             Dim mex As New garvato.TalteLor
             mex.Messaggio("Modifica avvenuta con successo")

@@ -3,7 +3,7 @@
 ''' text, with an option to open the text in the editor.
 ''' </summary>
 Public Class MenuWikipedia
-    Dim campo1, campo2 As garvato.WGCampo
+    Dim camporicerca, campotesto As garvato.WGCampo
     Dim risultati, indicepagina As garvato.WGMenuLista
     ''' <summary>
     ''' WithEvents lets the Handles clause on ricercanonfinita receive nontrovato. RicercaTerminata
@@ -20,11 +20,11 @@ Public Class MenuWikipedia
         ' Without a connection only the message is shown and no prompt opens.
         If connessione.VerificaConnessione Then
             ' mostro le opzioni per il menu di wikipedia
-            campo1 = New garvato.WGCampo
-            campo1.init("Termine da cercare su wikipedia", "", False, False, False)
-            AddHandler campo1.chiusura, AddressOf finecampo
-            campo1.aggiungiopzione("Torna indietro", AddressOf chiudi)
-            campo1.avvia()
+            camporicerca = New garvato.WGCampo
+            camporicerca.init("Termine da cercare su wikipedia", "", False, False, False)
+            AddHandler camporicerca.chiusura, AddressOf finecampo
+            camporicerca.aggiungiopzione("Torna indietro", AddressOf chiudi)
+            camporicerca.avvia()
         Else
             Dim mexconnessione As New garvato.TalteLor()
             mexconnessione.Messaggio("La connessione ad internet non risulta disponibile, non è possibile quindi accedere al servizio di wikipedia")
@@ -33,20 +33,20 @@ Public Class MenuWikipedia
     End Sub
 
     Private Sub chiudi()
-        campo1.chiudi()
+        camporicerca.chiudi()
     End Sub
 
     Private Sub finecampo()
-        Dim pagina As String = campo1.ottienitesto
+        Dim pagina As String = camporicerca.ottienitesto
         ' An empty term closes the prompt without searching.
         If pagina = "" Then
-            campo1.chiudi()
+            camporicerca.chiudi()
             Return
         Else
             ' Procedo con la ricerca
             AddHandler wikipediainterop.RicercaTerminata, AddressOf ricercafinita
             wikipediainterop.SearchTerm(pagina)
-            campo1.chiudi()
+            camporicerca.chiudi()
         End If
     End Sub
 
@@ -106,15 +106,15 @@ Public Class MenuWikipedia
             mexparte.Messaggio("Non è stato recuperato alcun testo per la parte selezionata")
             mexparte.ShowDialog()
         Else
-            campo2 = New garvato.WGCampo
-            AddHandler campo2.chiusura, AddressOf chiudicampo2
-            campo2.init("Consultazione testo wikipedia", testo, True, True, False)
-            campo2.aggiungiopzione("Apri nell'editor di testo", AddressOf aprieditor)
-            campo2.avvia()
+            campotesto = New garvato.WGCampo
+            AddHandler campotesto.chiusura, AddressOf chiudicampotesto
+            campotesto.init("Consultazione testo wikipedia", testo, True, True, False)
+            campotesto.aggiungiopzione("Apri nell'editor di testo", AddressOf aprieditor)
+            campotesto.avvia()
         End If
     End Sub
-    Private Sub chiudicampo2()
-        campo2.chiudi()
+    Private Sub chiudicampotesto()
+        campotesto.chiudi()
     End Sub
     Private Sub chiudirisultati()
         risultati.abbandona()
@@ -123,7 +123,7 @@ Public Class MenuWikipedia
         indicepagina.abbandona()
     End Sub
     Private Sub aprieditor()
-        Dim testo As String = campo2.ottienitesto
+        Dim testo As String = campotesto.ottienitesto
         ' The editor opens only when the field has text.
         If testo = "" Then
             Dim mex As New garvato.TalteLor()
@@ -132,7 +132,7 @@ Public Class MenuWikipedia
         Else
             Dim editor As New editor
             editor.avvia("", testo)
-            campo2.chiudi()
+            campotesto.chiudi()
         End If
 
 
