@@ -19,11 +19,11 @@ Class CLSAgenda
     Private Sub New()
         Dim dataFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments)
         ' The folder is created up front so that Load and Save find their directory.
-        Dim pathTemp As String = dataFolder & "\SynoTor\agenda\"
-        If Not Directory.Exists(pathTemp) Then
-            Directory.CreateDirectory(pathTemp)
+        Dim cartellaAgenda As String = dataFolder & "\SynoTor\agenda\"
+        If Not Directory.Exists(cartellaAgenda) Then
+            Directory.CreateDirectory(cartellaAgenda)
         End If
-        filename = pathTemp & "agenda.xml"
+        filename = cartellaAgenda & "agenda.xml"
         doc = New XmlDocument()
         idCounter = 0
         Carica()

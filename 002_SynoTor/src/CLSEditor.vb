@@ -12,8 +12,7 @@ Class CLSEditor
     ''' <returns>Contenuto del file.</returns>
     Public Function LeggiFile(percorso As String) As String
         Try
-            Dim contenuto As String = File.ReadAllText(percorso, Encoding.UTF8)
-            Return contenuto
+            Return File.ReadAllText(percorso, Encoding.UTF8)
         Catch ex As Exception
             Throw
         End Try

@@ -49,7 +49,7 @@ Public Class PreavvisoManager
                 Dim ora_fine As DateTime = DateTime.Parse(appuntamento.OraFine)
                 ' Preavviso is in minutes. For example, 15 with a start at 10:00 gives a warning
                 ' window from 09:45 to 10:00.
-                Dim intervalloPreavviso As TimeSpan = System.TimeSpan.FromMinutes(CDbl(appuntamento.Preavviso))
+                Dim intervalloPreavviso As TimeSpan = System.TimeSpan.FromMinutes(appuntamento.Preavviso)
 
                 If intervalloPreavviso = TimeSpan.Zero Then
                     Continue For ' Nessun preavviso richiesto

@@ -118,8 +118,7 @@ Friend Class WikipediaAPI
                 If String.IsNullOrEmpty(response) Then
                     Return "Il contenuto della pagina è vuoto."
                 Else
-                    Dim cleanedContent As String = CleanAndConvertHtml(response)
-                    Return cleanedContent
+                    Return CleanAndConvertHtml(response)
                 End If
             End Using
         Catch ex As Exception
@@ -198,16 +197,14 @@ Friend Class WikipediaAPI
             decodedContent = Regex.Replace(decodedContent, "\\u00d9", "Ù")
 
             ' Converti l'HTML in testo semplice
-            Dim planText As String = ConvertHtmlToPlainText(decodedContent)
+            Dim plainText As String = ConvertHtmlToPlainText(decodedContent)
 
             ' Elimina riferimenti indesiderati
-            Dim cleanText As String = planText.Replace("[modifica | modifica wikitesto]", vbCrLf)
+            Dim cleanText As String = plainText.Replace("[modifica | modifica wikitesto]", vbCrLf)
 
             Dim cleanTextAfterPeriod = AddNewLineAfterPeriod(cleanText)
 
-            Dim formattedText = FormatText(cleanTextAfterPeriod)
-
-            Return formattedText
+            Return FormatText(cleanTextAfterPeriod)
         Else
             Return "Errore: contenuto HTML non trovato nella risposta."
         End If
@@ -311,8 +308,7 @@ Friend Class WikipediaAPI
             ' Invia una richiesta GET
             Using client As New WebClient()
                 Dim response = client.DownloadString(url)
-                Dim cleanedContent As String = CleanAndConvertHtml(response)
-                Return cleanedContent
+                Return CleanAndConvertHtml(response)
 
             End Using
         Catch ex As Exception
@@ -351,9 +347,7 @@ Friend Class WikipediaAPI
             Dim jsonResult = JObject.Parse(response)
 
             ' In this JSON format the parsed HTML sits under the "*" key of "text".
-            Dim html As String = jsonResult("parse")("text")("*").ToString()
-
-            Return html
+            Return jsonResult("parse")("text")("*").ToString()
 
         End Using
 
