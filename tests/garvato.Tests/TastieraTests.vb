@@ -96,8 +96,8 @@ Public Class TastieraTests
 
     ''' <summary>
     ''' Enter on the last field ends the form only once every required field is filled and a date
-    ''' is valid; shown again, at its first field, the form ends the same way, and once it is gone
-    ''' Alt is no longer held back.
+    ''' is valid; shown again, at its first field, the form ends the same way, and once it is gone,
+    ''' or disposed by its own Fine handler, Alt is no longer held back.
     ''' </summary>
     <Fact>
     Public Sub InvioSullUltimoCampoControllaICampiEChiude()
@@ -128,5 +128,21 @@ Public Class TastieraTests
         Assert.Equal("28/02/2026", campi.RecuperaValore("c.data"))
         campi.Dispose()
         Assert.Empty(Tastiera.MessaggiDurante(Sub() Tastiera.Xdotool("key alt")))
+
+        ' A Fine handler that disposes the form and then shows a message: Alt on the message is not
+        ' held back by the form's hook.
+        Dim nome As New Campi
+        nome.Aggiungi("Nome del file", "v.nome")
+        AddHandler nome.Fine, Sub()
+                                  nome.Dispose()
+                                  Dim salvato As New TalteLor(False)
+                                  salvato.Messaggio("Salvato")
+                                  salvato.ShowDialog()
+                              End Sub
+        Dim messaggi As List(Of String) = Nothing
+        Tastiera.Passi(Sub() Tastiera.Premi(nome, Keys.Enter),
+                       Sub() messaggi = Tastiera.MessaggiDurante(Sub() Tastiera.Xdotool("key alt")))
+        nome.avvia()
+        Assert.Equal({"Salvato. Premere un tasto per continuare"}, messaggi)
     End Sub
 End Class
