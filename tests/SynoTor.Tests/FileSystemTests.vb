@@ -53,7 +53,8 @@ Public Class FileSystemTests
             Opzione(lista, azione)
             Tastiera.Apri(lista, "arrivo")
             Opzione(lista, "Incolla")
-            Assert.True(Attendi(Function() Tastiera.Voci(lista).Contains(nome)))
+            ' The next paste waits for this one's end, when its progress window is gone.
+            Assert.True(Attendi(Function() Tastiera.Voci(lista).Contains(nome) AndAlso Not Application.OpenForms.OfType(Of garvato.WGProcessoInCorso)().Any()))
             Tastiera.Premi(lista, Keys.Escape)
         Next
         Assert.Equal({"arrivo", "c.txt"}, Tastiera.Voci(lista))
