@@ -274,6 +274,9 @@ Partial Public Class WGProcessoInCorso
     Private Sub SafeDispose()
         ' Repeated calls to Fine do nothing once disposal has begun.
         If Not Me.Disposing AndAlso Not Me.IsDisposed Then
+            ' Stopped here too, on the window's thread: a Fine called before Avvia stopped the
+            ' timer before Avvia started it.
+            controlloTimer.Stop()
             Me.Dispose()
         End If
     End Sub

@@ -66,6 +66,21 @@ Public Class MessaggiTests
         Dim ancora As New Threading.Thread(AddressOf processo.Fine) With {.IsBackground = True}
         ancora.Start()
         Assert.True(Attendi(Function() Not ancora.IsAlive, 3000))
+
+        ' Fine called before Avvia, as by a delete that ends before its window shows (Gestione
+        ' file shows it from a question's answer): the window goes, and no reminder runs on it.
+        Dim presto As New WGProcessoInCorso
+        Dim domanda As New WGDomanda
+        AddHandler domanda.rispostadomanda, Sub()
+                                                Dim prima As New Threading.Thread(AddressOf presto.Fine) With {.IsBackground = True}
+                                                prima.Start()
+                                                Threading.Thread.Sleep(300)
+                                                presto.Avvia("Eliminazione in corso", True)
+                                            End Sub
+        Tastiera.Passi(Sub() Tastiera.Premi(Application.OpenForms.OfType(Of WGMenuId)().Last(), Keys.Enter))
+        domanda.avvia("Eliminare?")
+        Assert.True(Attendi(Function() presto.IsDisposed))
+        Assert.Empty(Tastiera.MessaggiDurante(Sub() Attendi(Function() False, 10500)))
     End Sub
 
     <Fact>
